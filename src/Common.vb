@@ -376,7 +376,7 @@ Public Class Common
 #Region "Random functions"
     Public Shared Function GetRandomString(ByVal stringLength As Integer, ByVal randomType As Enums.RamdomType) As String
         Dim HexChars() As Char = CType("0123456789abcdefABCDEF", Char())
-        Dim res As New Text.StringBuilder
+        Dim res As New System.Text.StringBuilder
         ' Characters come from lowercase hex GUID text. AlphaNumeric therefore yields only 0-9 and
         ' a-f, Alpha only a-f, and Numeric only 0-9. The case variants are applied afterwards.
         Dim guidChars() As Char = Common.NewGUID(32).ToArray
@@ -755,7 +755,7 @@ Public Class Common
 #Region "Captcha Functions"
     Public Shared Sub Captcha(ByVal code As String, ByVal CanvasWidth As Integer, ByVal CanvasHeight As Integer, ByVal FontSize As Integer, ByVal CanvasBgColor As Color)
 
-        Dim captchaImage As New Bitmap(CanvasWidth, CanvasHeight, Imaging.PixelFormat.Format24bppRgb)
+        Dim captchaImage As New Bitmap(CanvasWidth, CanvasHeight, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
         Dim captchaGraphics As Graphics = Graphics.FromImage(captchaImage)
         Dim captchaFont As New Font("Arial", FontSize, FontStyle.Bold, GraphicsUnit.Pixel)
 

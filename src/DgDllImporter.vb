@@ -17,14 +17,14 @@ Module DgDllImporter
     ''' <summary> DgEncryptBuffer(void *BufIn, void *BufOut, int Size, void *Salt) </summary>
     <DllImport(_DLL_NAME, SetLastError:=True, CallingConvention:=CallingConvention.StdCall,
         EntryPoint:="DgEncryptBuffer")>
-    Public Function DgDllEncryptBuffer(ByVal BufIn As IntPtr, ByRef BufOut As IntPtr,
+    Public Function DgDllEncryptBuffer(ByVal BufIn As IntPtr, ByVal BufOut As IntPtr,
                     ByVal Size As Int32, ByVal Salt As IntPtr) As Boolean
     End Function
 
     ''' <summary> DgDecryptBuffer(void *BufIn, void *BufOut, int Size, void *Salt) </summary>
     <DllImport(_DLL_NAME, SetLastError:=True, CallingConvention:=CallingConvention.StdCall,
         EntryPoint:="DgDecryptBuffer")>
-    Public Function DgDllDecryptBuffer(ByVal BufIn As IntPtr, ByRef BufOut As IntPtr,
+    Public Function DgDllDecryptBuffer(ByVal BufIn As IntPtr, ByVal BufOut As IntPtr,
                     ByVal Size As Int32, ByVal Salt As IntPtr) As Boolean
     End Function
 

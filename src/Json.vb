@@ -17,7 +17,7 @@ Public Class json
 
     str = HttpUtility.UrlDecode(str)
 
-    If str > "" AndAlso str.StartsWith("data=", True, Globalization.CultureInfo.InvariantCulture) Then
+    If str > "" AndAlso str.StartsWith("data=", True, System.Globalization.CultureInfo.InvariantCulture) Then
       str = str.Substring("data=".Length)
     End If
 

@@ -14,7 +14,7 @@ Public Class jsonp
     If callbackFunctionName Is Nothing OrElse Not CallbackNamePattern.IsMatch(callbackFunctionName) Then
       Throw New ArgumentException("Invalid callback function name.", "callbackFunctionName")
     End If
-    Dim CallbackJSON As String = String.Format("{0}({1})", callbackFunctionName, JsonConvert.SerializeObject(obj, Formatting.Indented))
+    Dim CallbackJSON As String = String.Format("{0}({1})", callbackFunctionName, JsonConvert.SerializeObject(obj, Newtonsoft.Json.Formatting.Indented))
     With HttpContext.Current.Response
       .Clear()
       .Charset = "utf-8"

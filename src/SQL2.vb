@@ -109,7 +109,7 @@ Public Class SQL2
             'QUESTA STRANA PROCEDURA DI SALVATAGGIO DELLE CONNESSIONI NEL PASSATO
             File.Delete(IniConfigFilePath)
             Dim xtw1 As New XmlTextWriter(IniConfigFilePath, Encoding.UTF8)
-            xtw1.Formatting = Formatting.Indented
+            xtw1.Formatting = System.Xml.Formatting.Indented
             xtw1.Indentation = 2
             xtw1.WriteStartDocument(True)
             xtw1.WriteStartElement(rootNodeName)
