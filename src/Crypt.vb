@@ -384,7 +384,6 @@ Public Class Crypt
             Stmp = "[AES DECRYPT ERROR] " + ex.Message
          Finally
             ms.Close()
-            cs.Close()
          End Try
          Return Stmp
       End Function
@@ -400,7 +399,6 @@ Public Class Crypt
          Catch ex As Exception
          Finally
             ms.Close()
-            cs.Close()
          End Try
          Return RtnVal
       End Function
