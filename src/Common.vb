@@ -250,34 +250,34 @@ Public Class Common
                 inStrChars = "0123456789"
             Case Enums.CheckInputType.alphaNumeric
                 inStrChars = "0123456789" _
-                & "ABCDEFGHIJKLMNOPQRSTUVWXTZ" _
+                & "ABCDEFGHIJKLMNOPQRSTUVWXYZ" _
                 & "abcdefghijklmnopqrstuvwxyz"
             Case Enums.CheckInputType.lowerAlphaNumeric
                 inStrChars = "0123456789" _
                 & "abcdefghijklmnopqrstuvwxyz"
             Case Enums.CheckInputType.upperAlphaNumeric
                 inStrChars = "0123456789" _
-                & "ABCDEFGHIJKLMNOPQRSTUVWXTZ"
+                & "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
             Case Enums.CheckInputType.password
                 inStrChars = "0123456789" _
-                & "ABCDEFGHIJKLMNOPQRSTUVWXTZ" _
+                & "ABCDEFGHIJKLMNOPQRSTUVWXYZ" _
                 & "abcdefghijklmnopqrstuvwxyz" _
                 & "=+-*/\_!?§$%(){}[].:,;"
             Case Enums.CheckInputType.gcmClientST
                 inStrChars = "0123456789" _
-                & "ABCDEFGHIJKLMNOPQRSTUVWXTZ" _
+                & "ABCDEFGHIJKLMNOPQRSTUVWXYZ" _
                 & "abcdefghijklmnopqrstuvwxyz-"
             Case Enums.CheckInputType.licid
                 inStrChars = "0123456789" _
                 & "abcdefoemABCDEFOEM-()[]{}"
             Case Enums.CheckInputType.e5PurchaseId
                 inStrChars = "0123456789" _
-                         & "ABCDEFGHIJKLMNOPQRSTUVWXTZ" _
+                         & "ABCDEFGHIJKLMNOPQRSTUVWXYZ" _
                          & "abcdefghijklmnopqrstuvwxyz.-"
             Case Enums.CheckInputType.email
                 inStrChars_Special = ".@"
                 inStrChars = "0123456789" _
-                & "ABCDEFGHIJKLMNOPQRSTUVWXTZ" _
+                & "ABCDEFGHIJKLMNOPQRSTUVWXYZ" _
                 & "abcdefghijklmnopqrstuvwxyz.-_@"
             Case Enums.CheckInputType.phone
                 inStrChars = "0123456789 .+-/()"
