@@ -12,7 +12,7 @@ Public Class XML
 
         Dim rootOpens As System.Xml.XmlNode = xDoc.DocumentElement
         '' select Root node
-        Dim rootNode As System.Xml.XmlNode = rootOpens.SelectSingleNode("field[id=""software_folder_path""]")
+        Dim rootNode As System.Xml.XmlNode = rootOpens.SelectSingleNode(selectNodeXPath)
         If Not rootNode Is Nothing Then
             Dim selectNode As System.Xml.XmlNode = rootNode.SelectSingleNode("value")
             If Not selectNode Is Nothing Then
