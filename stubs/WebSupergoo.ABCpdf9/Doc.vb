@@ -184,9 +184,10 @@ Namespace WebSupergoo.ABCpdf9
             Dim cos As Double = Math.Cos(rad), sin As Double = Math.Sin(rad)
             Dim px As Double = x * cos - y * sin, py As Double = x * sin + y * cos
             Dim escaped As String = text.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)")
+            Dim rgb As String() = Array.ConvertAll(Color.String.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries), Function(c) (Double.Parse(c, CultureInfo.InvariantCulture) / 255).ToString("0.###", CultureInfo.InvariantCulture))
             _pages(PageNumber - 1).Content.AppendFormat(CultureInfo.InvariantCulture,
                 "BT /F{0} {1:0.##} Tf {2} rg {3:0.####} {4:0.####} {5:0.####} {3:0.####} {6:0.##} {7:0.##} Tm ({8}) Tj ET" & vbLf,
-                If(bold, 2, 1), size, Color.String, cos, sin, -sin, px, py, Latin1.GetString(Latin1.GetBytes(escaped)))
+                If(bold, 2, 1), size, String.Join(" ", rgb), cos, sin, -sin, px, py, Latin1.GetString(Latin1.GetBytes(escaped)))
         End Sub
 
         Private Function WrapLines(text As String) As List(Of String)
