@@ -4,7 +4,7 @@ Imports System.Web
 Imports System.Web.Caching
 
 Public Class CaptchaImageHandler
-    Implements IHttpHandler
+    Implements IHttpHandler, SessionState.IRequiresSessionState
 
 #Region " IHttpHandler Members "
 

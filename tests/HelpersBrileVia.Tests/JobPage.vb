@@ -1,0 +1,104 @@
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.HtmlControls
+Imports System.Web.UI.WebControls
+
+''' <summary>
+''' The test site's page: it builds a head and a form as an .aspx page would, then calls the
+''' library the way a site does for the job named in ?job=.
+''' </summary>
+Public Class JobPage
+    Inherits Page
+    Implements SessionState.IRequiresSessionState
+
+    Protected Form As HtmlForm
+    Protected Container As PlaceHolder
+
+    Protected Overrides Sub OnInit(e As EventArgs)
+        Controls.Add(New LiteralControl("<!DOCTYPE html><html>"))
+        Controls.Add(New HtmlHead())
+        Form = New HtmlForm() With {.ID = "form1"}
+        Container = New PlaceHolder() With {.ID = "cph"}
+        Form.Controls.Add(Container)
+        Controls.Add(Form)
+        Controls.Add(New LiteralControl("</html>"))
+        MyBase.OnInit(e)
+    End Sub
+
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        Dim q As Specialized.NameValueCollection = Request.QueryString
+        Select Case q("job")
+            Case "ping"
+                Response.Write("pong")
+                Response.End()
+            Case "J24"
+                Scripts.RegisterFileHeader(Me, "~/a.js", False)
+                Scripts.RegisterFileHeader(Me, "/b.js?v=1", "T1")
+                Scripts.RegisterBlockHeader("var headBlock = 1;")
+                Scripts.RegisterBlockHeader_WithoutScriptTAG("<meta name=""raw"" content=""1"">")
+                Scripts.RegisterClientScriptBlock("var clientBlock = 1;", "k1")
+                Scripts.RegStartupScript("var startup = 1;")
+                Scripts.SetInnerHTML("box1", "<b>it's</b>", "cls", True)
+                Scripts.SetInnerHTML(Nothing, "box2", "two", "cls", False)
+                Scripts.SetInnerHTML(New FakeAjaxManager(), "box3", "three", "cls", False)
+                Scripts.SetInnerHTML("box4", "four", "cls", False, False)
+            Case "J25"
+                Styles.RegisterStyleBlock(".a{color:red}")
+                Styles.RegisterStyleBlock(New Text.StringBuilder(".b{color:blue}"), "k")
+                Styles.RegisterStyleFile(Me, "~/s.css", True)
+                Styles.RegisterStyleFile(Me, "/t.css", "T2")
+                Styles.RegisterFavIcon(Me, "~/favicon.ico", "T3")
+            Case "J26"
+                InfoBox.Init()
+                InfoBox.ShowInfobox("Saved!", InfoBox.InfoBoxType.Info, 3)
+                InfoBox.ShowInfobox2("box", "Second toast", InfoBox.InfoBoxType.Info, 3)
+            Case "J28"
+                Form.Controls.Add(New ScriptManager())
+                Notification.DialogBox.InitDialogBox()
+                Notification.DialogBox.ShowDialogBox("Dialog message", True)
+                Notification.LoadingBox.InitLoadingBox()
+                Notification.LoadingBox.ShowLoadingBox("Loading message")
+            Case "J31"
+                json.ResponseJSonObject(New With {.Name = "Ann", .Born = #3/4/2001#})
+            Case "J31dt"
+                json.ResponseJSonObject(New With {.Born = #3/4/2001#}, "yyyy/MM/dd")
+            Case "J31post"
+                Dim posted As Dictionary(Of String, String) = json.DeserializeIncomingPostData(Of Dictionary(Of String, String))()
+                Response.Write("name=" & posted("name"))
+                Response.End()
+            Case "J31p"
+                jsonp.ResponseJSonpObject(New With {.A = 1}, q("cb"))
+            Case "J33"
+                HTTP.ResponseBYTE("äbc", "file.txt", HTTP.ResponseType.Application_Octet__Stream, Text.Encoding.UTF8, True)
+            Case "J33path"
+                HTTP.ResponseString(HTTP.GetPhysicalApplicationPath())
+            Case "J39"
+                Common.Captcha("ABCD", 120, 40, 20.0F)
+            Case "J39cache"
+                Dim guid As String = q("guid")
+                If q("s") = "1" Then
+                    Session(guid) = New CaptchaImage("XYZ1", 150, 50)
+                Else
+                    HttpRuntime.Cache.Insert(guid, New CaptchaImage("XYZ2", 150, 50))
+                End If
+                Response.Write("stored")
+                Response.End()
+        End Select
+    End Sub
+
+    ''' <summary>Stands for an AJAX manager object that SetInnerHTML calls late-bound.</summary>
+    Public Class FakeAjaxManager
+        Public ReadOnly Property ResponseScripts As New List(Of String)
+
+        Public Sub New()
+            HttpContext.Current.Items("ajax") = ResponseScripts
+        End Sub
+    End Class
+
+    Protected Overrides Sub Render(writer As HtmlTextWriter)
+        MyBase.Render(writer)
+        Dim scripts As List(Of String) = TryCast(Context.Items("ajax"), List(Of String))
+        If scripts IsNot Nothing Then writer.Write("<!--ajax:" & String.Join("|", scripts) & "-->")
+    End Sub
+End Class
