@@ -73,6 +73,22 @@ Public Class JobPage
                 HTTP.ResponseBYTE("äbc", "file.txt", HTTP.ResponseType.Application_Octet__Stream, Text.Encoding.UTF8, True)
             Case "J33path"
                 HTTP.ResponseString(HTTP.GetPhysicalApplicationPath())
+            Case "J38"
+                Dim rm As System.Resources.ResourceManager = Global.HelpersBrileVia.Resources.GetResourceManager(0)
+                Dim label As New Label() With {.ID = "Greeting"}
+                Global.HelpersBrileVia.Resources.GetControlString(rm, "lbl", "Long", False, CType(label, Control))
+                Dim missing As New Label() With {.ID = "Nothing"}
+                Global.HelpersBrileVia.Resources.GetControlString(rm, "lbl", "", False, CType(missing, Control))
+                HTTP.ResponseString(String.Join("|", label.Text, missing.Text,
+                    Global.HelpersBrileVia.Resources.GetGeneralString(rm, Global.HelpersBrileVia.Resources.GeneralStrings.AddNew, "user", False),
+                    Global.HelpersBrileVia.Resources.GetString(rm, "_general", "", 999, False)))
+            Case "J40"
+                Log.WriteLine("logs\job.log", "name", "value")
+                Log.WriteLogFile("logs\job.log", "plain content")
+                Log.WriteLogFile("logs\job.log", New Exception("outer", New Exception("inner")))
+                HTTP.ResponseString(IO.File.ReadAllText(IO.Path.Combine(HTTP.GetPhysicalApplicationPath(), "logs", "job.log")))
+            Case "J60"
+                HTTP.ResponseString(New Common.AssemblyVersion().String)
             Case "J39"
                 Common.Captcha("ABCD", 120, 40, 20.0F)
             Case "J39cache"

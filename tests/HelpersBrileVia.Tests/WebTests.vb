@@ -83,4 +83,25 @@ Public Class WebTests
         Assert.Equal(404, _web.Fetch("captcha.ashx?guid=none").Status)
         Assert.Equal(404, _web.Fetch("captcha.ashx").Status)
     End Sub
+
+    <Fact>
+    Public Sub J38_Resources_And_Fallbacks()
+        ' ResponseString writes ahead of the page, which still renders after it.
+        Dim body As String = _web.Fetch("job.aspx?job=J38").Body
+        Dim parts As String() = body.Substring(0, body.IndexOf("<!DOCTYPE")).Split("|"c)
+        Assert.Equal({"Hello from the resources", "(!*)lbl_Nothing", "Add user", "(!*)_general_999"}, parts)
+    End Sub
+
+    <Fact>
+    Public Sub J40_Logs_Under_Site_Folder()
+        Dim log As String = _web.Fetch("job.aspx?job=J40").Body
+        Assert.Matches("\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\tname\tvalue", log)
+        Assert.Contains("plain content", log)
+        Assert.Matches("\d\d:\d\douter\r?\n.*\d\d:\d\dinner", log)
+    End Sub
+
+    <Fact>
+    Public Sub J60_AssemblyVersion_Of_App_Code()
+        Assert.StartsWith("1.0.0.0<!DOCTYPE", _web.Fetch("job.aspx?job=J60").Body)
+    End Sub
 End Class
