@@ -11,16 +11,16 @@ Public Class JobPage
     Inherits Page
     Implements SessionState.IRequiresSessionState
 
-    Protected Form As HtmlForm
+    Protected SiteForm As HtmlForm
     Protected Container As PlaceHolder
 
     Protected Overrides Sub OnInit(e As EventArgs)
         Controls.Add(New LiteralControl("<!DOCTYPE html><html>"))
         Controls.Add(New HtmlHead())
-        Form = New HtmlForm() With {.ID = "form1"}
+        SiteForm = New HtmlForm() With {.ID = "form1"}
         Container = New PlaceHolder() With {.ID = "cph"}
-        Form.Controls.Add(Container)
-        Controls.Add(Form)
+        SiteForm.Controls.Add(Container)
+        Controls.Add(SiteForm)
         Controls.Add(New LiteralControl("</html>"))
         MyBase.OnInit(e)
     End Sub
@@ -54,7 +54,7 @@ Public Class JobPage
                 InfoBox.ShowInfobox("Saved!", InfoBox.InfoBoxType.Info, 3)
                 InfoBox.ShowInfobox2("box", "Second toast", InfoBox.InfoBoxType.Info, 3)
             Case "J28"
-                Form.Controls.Add(New ScriptManager())
+                SiteForm.Controls.Add(New ScriptManager())
                 Notification.DialogBox.InitDialogBox()
                 Notification.DialogBox.ShowDialogBox("Dialog message", True)
                 Notification.LoadingBox.InitLoadingBox()
@@ -73,6 +73,20 @@ Public Class JobPage
                 HTTP.ResponseBYTE("äbc", "file.txt", HTTP.ResponseType.Application_Octet__Stream, Text.Encoding.UTF8, True)
             Case "J33path"
                 HTTP.ResponseString(HTTP.GetPhysicalApplicationPath())
+            Case "J27"
+                SiteForm.Controls.Add(New ScriptManager())
+                Dim button As New Button() With {.ID = "delete"}
+                Container.Controls.Add(button)
+                jQueryUI.RegisterDialogConfirm(button, "Really delete?", "Yes", "No", True, "", "", True)
+                jQueryUI.RegisterDialogConfirm(button, "Leave now?", "Go", "Stay", False, "", "/next.aspx", False)
+                jQueryUI.RegisterDialogConfirmPostBack2("b2", "b2$unique", "Post back?", "Ok", "Cancel")
+                jQueryUI.RegisterDialogAlert("Alert body", "Close", "/home.aspx", 300, True, True)
+                jQueryUI.RegisterDialogLockPage("locker", "Locked page")
+                jQueryUI.RegisterDialogControl("panel1", "form1", "Panel title", 400)
+                jQueryUI.RegisterDialogControl__("panel2", "form1", "Old panel title")
+                jQueryUI.InfoBox.Init("OK", "#eef", "#efe", "#fee")
+                jQueryUI.InfoBox.ShowInfoBox("Toast in head", jQueryUI.InfoBox.InfoBoxType.OK, "", 2, False)
+                jQueryUI.InfoBox.ShowInfoBox("Toast by manager", jQueryUI.InfoBox.InfoBoxType.Error, "", 2, True)
             Case "J38"
                 Dim rm As System.Resources.ResourceManager = Global.HelpersBrileVia.Resources.GetResourceManager(0)
                 Dim label As New Label() With {.ID = "Greeting"}

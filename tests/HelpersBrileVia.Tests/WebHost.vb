@@ -28,7 +28,7 @@ Public Class WebHost
         Next
         Dim fcgiPort As Integer = FreePort(), httpPort As Integer = FreePort()
         File.WriteAllText(Path.Combine(root, "nginx.conf"), String.Format(
-            "daemon off; pid {0}/nginx.pid; error_log {0}/error.log; events {{}} http {{ access_log off; client_body_temp_path {0}/tmp; fastcgi_temp_path {0}/tmp; proxy_temp_path {0}/tmp; uwsgi_temp_path {0}/tmp; scgi_temp_path {0}/tmp; " &
+            "daemon off; master_process off; pid {0}/nginx.pid; error_log {0}/error.log; events {{}} http {{ access_log off; client_body_temp_path {0}/tmp; fastcgi_temp_path {0}/tmp; proxy_temp_path {0}/tmp; uwsgi_temp_path {0}/tmp; scgi_temp_path {0}/tmp; " &
             "types {{ image/png png; text/plain txt; }} server {{ listen 127.0.0.1:{1}; location /static/ {{ root {2}; }} location / {{ root {2}; fastcgi_pass 127.0.0.1:{3}; include /etc/nginx/fastcgi_params; fastcgi_param PATH_INFO """"; fastcgi_param SCRIPT_FILENAME $document_root$fastcgi_script_name; }} }} }}",
             root, httpPort, SiteDir, fcgiPort))
         Start("fastcgi-mono-server4", String.Format("/applications=/:{0} /socket=tcp:127.0.0.1:{1}", SiteDir, fcgiPort))

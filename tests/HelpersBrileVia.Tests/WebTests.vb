@@ -41,6 +41,18 @@ Public Class WebTests
     End Sub
 
     <Fact>
+    Public Sub J27_jQueryUI_Dialogs()
+        Dim html As String = _web.Fetch("job.aspx?job=J27").Body
+        Dim head As String = html.Substring(0, html.IndexOf("</head>"))
+        Assert.Contains("Really delete?", head)
+        Assert.Contains("__doPostBack(""delete""", head.Replace("'", """"))
+        Assert.Contains("window.location.replace('/next.aspx');", head)
+        For Each text As String In {"Post back?", "Alert body", "Locked page", "Panel title", "Old panel title", "Toast in head", "Toast by manager"}
+            Assert.Contains(text, html)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub J28_Notification_Boxes_Minified()
         Dim html As String = _web.Fetch("job.aspx?job=J28").Body
         Assert.Contains("Dialog message", html)
