@@ -338,7 +338,7 @@ Partial Public Class Data
 
         Dim sb As New StringBuilder()
 
-        sb.AppendFormat("Public Class {0}", dt.TableName)
+        sb.AppendFormat("Public Class {0}", tableName)
         For Each dc As DataColumn In dt.Columns
             sb.AppendLine()
             sb.AppendFormat("Public Property {0} As {1}", dc.ColumnName, GetSimpleDataType(dc.DataType))

@@ -1549,7 +1549,7 @@ Public Class SQL2
             Public Shared Function GetPrimaryKeys(tableName As String) As ArrayList
                 Dim retVal As New ArrayList
 
-                Dim query As String = String.Format("SHOW KEYS FROM {0} WHERE KeyName='PRIMARY'", tableName)
+                Dim query As String = String.Format("SHOW KEYS FROM {0} WHERE Key_name='PRIMARY'", tableName)
                 Dim DT As DataTable = SQL2.MySQL.GetDataTable(query)
                 For Each DR As DataRow In DT.Rows
                     retVal.Add(DR("Column_name"))

@@ -28,6 +28,7 @@ Public Class JobPage
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         Dim q As Specialized.NameValueCollection = Request.QueryString
+        If q("port") IsNot Nothing Then DbJobs.Handle(Context, q)
         Select Case q("job")
             Case "ping"
                 Response.Write("pong")

@@ -93,7 +93,7 @@ Public Class WebHost
         _processes.Add(p)
     End Sub
 
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -113,5 +113,5 @@ End Class
 
 <CollectionDefinition("web")>
 Public Class WebCollection
-    Implements ICollectionFixture(Of WebHost)
+    Implements ICollectionFixture(Of WebHost), ICollectionFixture(Of MariaDb)
 End Class

@@ -1,0 +1,45 @@
+Imports System.IO
+
+''' <summary>
+''' A private MariaDB server for the SQL2 tests: its own data folder under the temp path, on a free
+''' loopback port, without grant tables; a database "hbv" is created. Killed at the end.
+''' </summary>
+Public Class MariaDb
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer
+    Private ReadOnly _server As Process
+
+    Public Sub New()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "hbv_mariadb_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(root)
+        Run("mariadb-install-db", String.Format("--no-defaults --datadir={0}/data --user=root --skip-test-db --auth-root-authentication-method=normal", root))
+        Port = WebHost.FreePort()
+        _server = Process.Start(New ProcessStartInfo("mariadbd", String.Format(
+            "--no-defaults --datadir={0}/data --user=root --port={1} --bind-address=127.0.0.1 --socket={0}/mariadb.sock --pid-file={0}/mariadb.pid --skip-grant-tables --log-error={0}/error.log", root, Port)) With {.UseShellExecute = False})
+        Dim deadline As Date = Now.AddSeconds(60)
+        Do
+            Threading.Thread.Sleep(500)
+            Try
+                Run("mariadb", String.Format("--no-defaults -h127.0.0.1 -P{0} -uroot -e ""CREATE DATABASE IF NOT EXISTS hbv""", Port))
+                Exit Do
+            Catch ex As Exception When Now < deadline
+            End Try
+        Loop
+    End Sub
+
+    Private Shared Sub Run(fileName As String, arguments As String)
+        Using p As Process = Process.Start(New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim errors As String = p.StandardError.ReadToEnd() & p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException(fileName & " failed: " & errors)
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            _server.Kill()
+        Catch
+        End Try
+    End Sub
+End Class
