@@ -12,13 +12,13 @@ Public Class JobPage
     Implements SessionState.IRequiresSessionState
 
     Protected SiteForm As HtmlForm
-    Protected Container As PlaceHolder
+    Protected Container As ContentPlaceHolder
 
     Protected Overrides Sub OnInit(e As EventArgs)
         Controls.Add(New LiteralControl("<!DOCTYPE html><html>"))
         Controls.Add(New HtmlHead())
         SiteForm = New HtmlForm() With {.ID = "form1"}
-        Container = New PlaceHolder() With {.ID = "cph"}
+        Container = New ContentPlaceHolder() With {.ID = If(Request.QueryString("cph") = "0", "main", "cph")}
         SiteForm.Controls.Add(Container)
         Controls.Add(SiteForm)
         Controls.Add(New LiteralControl("</html>"))
@@ -88,6 +88,84 @@ Public Class JobPage
                 jQueryUI.InfoBox.Init("OK", "#eef", "#efe", "#fee")
                 jQueryUI.InfoBox.ShowInfoBox("Toast in head", jQueryUI.InfoBox.InfoBoxType.OK, "", 2, False)
                 jQueryUI.InfoBox.ShowInfoBox("Toast by manager", jQueryUI.InfoBox.InfoBoxType.Error, "", 2, True)
+            Case "J29"
+                Modal.ModalCSS("/img/close.png")
+                Dim input As New TextBox() With {.ID = "amount"}
+                Container.Controls.Add(input)
+                JQueryAK.InputFilter(input.ClientID, JQueryAK.CharType.Double)
+            Case "J30"
+                Dim lines As New List(Of String) From {
+                    jQuery.jQueryAjax("~/api.aspx", 5, "a:1", jQuery.GetPost.POST, "ok()", "ko()", "done()").ToString(),
+                    jQuery.jQueryAjax("/plain.aspx", 0, "", "s()", "e()", "c()").ToString(),
+                    jQuery.jQueryAjax("", 0, "", "", "", "").ToString()}
+                If Request.HttpMethod = "POST" Then lines.Add("posted=" & jQuery.DeserializePOSTData(Of DbJobs.Person)().name)
+                HTTP.ResponseWrite(String.Join(vbLf, lines))
+            Case "J32"
+                Dim response As New XML.XMLResponse() With {.RootNodeName = "root", .SubRootNodeName = "items", .Nodes = New List(Of XML.XMLResponse.Node) From {New XML.XMLResponse.Node("a", "1"), New XML.XMLResponse.Node("b", "<c>2</c>")}}
+                response.ResponseToPage()
+            Case "J32cors"
+                Dim doc As System.Xml.XmlDocument = XML.XmlBuilder.XmlInitXmlDoc("cors")
+                Response.AddHeader("Access-Control-Allow-Origin", "*")
+                XML.XmlBuilder.XmlResponseToPage(doc, True)
+            Case "J32download"
+                XML.XmlBuilder.XmlResponseToDownload(XML.XmlBuilder.XmlInitXmlDoc("download"), "export")
+            Case "J34"
+                HTTP.ResponseWrite(String.Join(vbLf,
+                    HTTP.GetServerVariables(HTTP.ServerVariablesOutputFormat.Text),
+                    HTTP.GetServerVariables(HTTP.ServerVariablesOutputFormat.HtmlTable),
+                    "replaced=" & HTTP.Replace_HTTP_HOST("http://" & Request.ServerVariables("HTTP_HOST") & "/x"),
+                    "local=" & HTTP.GetLocalHostAddress(),
+                    "base=" & Common.GetBaseURL("page.aspx"),
+                    "basePort=" & Common.GetBaseURL(True, 8443, "p")))
+            Case "J34browser"
+                Container.Controls.Add(New LiteralControl("supported=" & Common.IsSupportedBrowser()))
+            Case "J35"
+                Dim list As New DropDownList() With {.ID = "list"}
+                list.Items.Add(New ListItem("One", "1"))
+                list.Items.Add(New ListItem("Two", "2"))
+                Dim radios As New RadioButtonList() With {.ID = "radios"}
+                radios.Items.Add(New ListItem("A", "a"))
+                radios.Items.Add(New ListItem("B", "b"))
+                Dim other As New DropDownList() With {.ID = "other"}
+                other.Items.Add(New ListItem("X", "x"))
+                other.Items.Add(New ListItem("Y", "y"))
+                Dim check As New CheckBox() With {.ID = "check"}
+                Dim button As New Button() With {.ID = "save"}
+                Dim box As New TextBox() With {.ID = "name"}
+                Dim validator As New RequiredFieldValidator() With {.ID = "nameRequired"}
+                Dim menu As New HtmlGenericControl("div") With {.ID = "menu"}
+                Dim info As New HtmlGenericControl("div") With {.ID = "info"}
+                Dim menuV As New HtmlGenericControl("div") With {.ID = "menuV"}
+                For Each c As Control In New Control() {list, radios, other, check, button, box, validator, menu, info, menuV}
+                    Container.Controls.Add(c)
+                Next
+                Global.HelpersBrileVia.Controls.SetSelectedItem(list, "2")
+                Global.HelpersBrileVia.Controls.SetSelectedItem(radios, "b")
+                Common.SetSelectedItemList(CType(other, WebControl), "y")
+                Global.HelpersBrileVia.Controls.Button.InitButton(button, "btn")
+                Global.HelpersBrileVia.Controls.TextBox.InitTextBox(box, TextBoxMode.Password, 20, 10, "txt")
+                Global.HelpersBrileVia.Controls.RequiredFieldValidator.InitValidator(validator, box)
+                Dim root As New Global.HelpersBrileVia.Controls.Menu.MenuItem(Nothing, "Home", "/home.png", "/home.aspx", "home")
+                Global.HelpersBrileVia.Controls.Menu.DrawMenu(New List(Of Global.HelpersBrileVia.Controls.Menu.MenuItem) From {root, New Global.HelpersBrileVia.Controls.Menu.MenuItem(root, "Child", "/c.png", "/child.aspx")}, menu, info)
+                Global.HelpersBrileVia.Controls.MenuV.DrawMenu(New List(Of Global.HelpersBrileVia.Controls.MenuV.MenuItem) From {New Global.HelpersBrileVia.Controls.MenuV.MenuItem(Nothing, "Vertical", "/v.aspx", "v")}, menuV)
+                Dim found As New List(Of DropDownList)
+                Global.HelpersBrileVia.Controls.GetControlsRecursive(found, Me)
+                Container.Controls.Add(New LiteralControl(String.Format("<p id=""found"">{0}</p><p id=""checked"">{1}</p><p id=""validator"">{2}|{3}</p>", found.Count, Global.HelpersBrileVia.Controls.GetCheckBoxValue(check), validator.ControlToValidate, validator.Text)))
+            Case "J37"
+                Container.Controls.Add(New LiteralControl("<p>secret content</p>"))
+                Dim agent As New Structures.Agent("g", Enums.AgentType.SupportTicketCustomer, If(q("rights"), ""), "", "A", "B", "", Now, "", 0, "", Enums.Language.eng)
+                Dim panelbar As New DataTable()
+                panelbar.Columns.Add("right", GetType(Integer))
+                panelbar.Columns.Add("navigationUrl", GetType(String))
+                panelbar.Rows.Add(7, "/allowed.aspx")
+                Select Case q("mode")
+                    Case "agent" : PageRights.HasPageRights(agent, 0, 0, "No rights here", panelbar)
+                    Case "list" : PageRights.HasPageRights(False, New ArrayList From {1}, 2, 3, "No rights either")
+                    Case "common" : Common.AgentHasRight(False, New ArrayList From {1}, "Denied!", 2)
+                End Select
+            Case "J50"
+                HTTP.RequestImage(q("url"), 40, 40, True)
+                Response.End()
             Case "J38"
                 Dim rm As System.Resources.ResourceManager = Global.HelpersBrileVia.Resources.GetResourceManager(0)
                 Dim label As New Label() With {.ID = "Greeting"}

@@ -57,8 +57,9 @@ Public Class WebHost
     End Class
 
     ''' <summary>GET (or POST when a body is given) of a path under the site; the session cookie is kept.</summary>
-    Public Function Fetch(pathAndQuery As String, Optional postBody As String = Nothing) As Reply
+    Public Function Fetch(pathAndQuery As String, Optional postBody As String = Nothing, Optional configure As Action(Of HttpWebRequest) = Nothing) As Reply
         Dim request As HttpWebRequest = CType(WebRequest.Create(BaseUrl & pathAndQuery), HttpWebRequest)
+        If configure IsNot Nothing Then configure(request)
         request.Proxy = Nothing
         request.CookieContainer = _cookies
         request.AllowAutoRedirect = False

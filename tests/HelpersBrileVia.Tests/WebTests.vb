@@ -45,7 +45,7 @@ Public Class WebTests
         Dim html As String = _web.Fetch("job.aspx?job=J27").Body
         Dim head As String = html.Substring(0, html.IndexOf("</head>"))
         Assert.Contains("Really delete?", head)
-        Assert.Contains("__doPostBack(""delete""", head.Replace("'", """"))
+        Assert.Contains("__doPostBack(""cph$delete""", head.Replace("'", """"))
         Assert.Contains("window.location.replace('/next.aspx');", head)
         For Each text As String In {"Post back?", "Alert body", "Locked page", "Panel title", "Old panel title", "Toast in head", "Toast by manager"}
             Assert.Contains(text, html)
@@ -115,5 +115,116 @@ Public Class WebTests
     <Fact>
     Public Sub J60_AssemblyVersion_Of_App_Code()
         Assert.StartsWith("1.0.0.0<!DOCTYPE", _web.Fetch("job.aspx?job=J60").Body)
+    End Sub
+
+    <Fact>
+    Public Sub J29_ModalCss_And_InputFilter()
+        Dim html As String = _web.Fetch("job.aspx?job=J29").Body
+        Assert.Contains("url('/img/close.png')", html)
+        Assert.Contains("$('#cph_amount').ak_InputFilter(1);", html)
+    End Sub
+
+    <Fact>
+    Public Sub J30_jQueryAjax_And_PostData()
+        Dim lines As String() = _web.Fetch("job.aspx?job=J30", "data=" & Uri.EscapeDataString("{""name"":""Zoe""}")).Body.Split(ChrW(10))
+        Assert.Contains("type: 'POST', dataType: 'json'", lines(0))
+        Assert.Contains("url: '/api.aspx', timeout: 5*1000, success: function(data, status){ ok() }", lines(0))
+        Assert.DoesNotContain("type:", lines(1))
+        Assert.Contains("timeout: 10*1000", lines(1))
+        Assert.Equal("console.log('Public Shared Function jQueryAjax() > empty request uri!');", lines(2))
+        Assert.Equal("posted=Zoe", lines(3))
+    End Sub
+
+    <Fact>
+    Public Sub J32_Xml_Responses()
+        Dim page As WebHost.Reply = _web.Fetch("job.aspx?job=J32")
+        Assert.StartsWith("text/xml", page.Headers("Content-Type"))
+        Assert.Contains("<root><items><a>1</a><b><c>2</c></b></items></root>", Text.RegularExpressions.Regex.Replace(page.Body, "\s", ""))
+        Dim cors As WebHost.Reply = _web.Fetch("job.aspx?job=J32cors")
+        Assert.Equal("*", cors.Headers("Access-Control-Allow-Origin"))
+        Assert.Contains("<cors />", cors.Body)
+        Dim download As WebHost.Reply = _web.Fetch("job.aspx?job=J32download")
+        Assert.Contains("filename=export.xml", download.Headers("Content-Disposition"))
+        Assert.Equal(&HEF, download.Bytes(0))
+        Assert.Contains("<download />", download.Body)
+    End Sub
+
+    <Fact>
+    Public Sub J34_Request_Facts()
+        Dim body As String = _web.Fetch("job.aspx?job=J34", Nothing, Sub(r)
+                                                                        r.Host = "localhost"
+                                                                        r.Headers("X-Forwarded-Host") = "example.org"
+                                                                    End Sub).Body
+        Assert.StartsWith("Server Variables Collection", body)
+        Assert.Contains("HTTP_X_FORWARDED_HOST: example.org", body)
+        Assert.Contains("<td><b>HTTP_HOST</b></td><td>localhost</td>", body)
+        Assert.Contains("replaced=http://example.org/x", body)
+        Assert.Contains("local=127.0.0.1", body)
+        ' Url.Authority carries the server's port, and the manual port goes after it.
+        Assert.Matches("base=http://localhost(:\d+)?/page.aspx", body)
+        Assert.Matches("basePort=http://localhost(:\d+)?:8443/p", body)
+        Dim firefox As String = _web.Fetch("job.aspx?job=J34browser", Nothing, Sub(r) r.UserAgent = "Mozilla/5.0 (Windows; U; Windows NT 5.1; en-US; rv:1.8.1) Gecko/20061010 Firefox/2.0").Body
+        Assert.Contains("supported=True", firefox)
+        Dim unknown As String = _web.Fetch("job.aspx?job=J34browser", Nothing, Sub(r) r.UserAgent = "curl/8.0").Body
+        Assert.Contains("supported=False", unknown)
+        Assert.Contains("alert('You are using a not supported browser!", unknown)
+    End Sub
+
+    <Fact>
+    Public Sub J35_Controls()
+        Dim html As String = _web.Fetch("job.aspx?job=J35", "cph%24check=on").Body
+        Assert.Contains("<option selected=""selected"" value=""2"">Two</option>", html)
+        Assert.Contains("<option selected=""selected"" value=""y"">Y</option>", html)
+        Assert.Matches("id=""radios_1""[^>]*value=""b""[^>]*checked=""checked""|value=""b""[^>]*checked=""checked""", html)
+        Assert.Matches("<input[^>]*class=""btn""", html)
+        Assert.Matches("<input[^>]*type=""password""[^>]*maxlength=""10""|<input[^>]*maxlength=""10""[^>]*type=""password""", html)
+        Assert.Contains("<p id=""validator"">name|<img src=""../../images/ico16_false.png""", html)
+        Assert.Contains("$('#cph_info')", html)
+        Assert.Matches("<a[^>]*class=""obnorel_menu_li home""[^>]*href=""/home.aspx""|<a[^>]*href=""/home.aspx""[^>]*class=""obnorel_menu_li home""", html)
+        Assert.Contains("/child.aspx", html)
+        Assert.Matches("<a[^>]*class=""v""[^>]*>Vertical</a>", html)
+        Assert.Contains("<p id=""found"">2</p>", html)
+        Assert.Contains("<p id=""checked"">1</p>", html)
+    End Sub
+
+    <Fact>
+    Public Sub J37_Rights_And_Clearing()
+        Dim redirect As WebHost.Reply = _web.Fetch("job.aspx?job=J37&mode=agent&rights=7")
+        Assert.Equal(302, redirect.Status)
+        Assert.Equal("/allowed.aspx", redirect.Headers("Location"))
+        Dim cleared As String = _web.Fetch("job.aspx?job=J37&mode=agent&rights=5").Body
+        Assert.Contains("No rights here", cleared)
+        Assert.DoesNotContain("secret content", cleared)
+        Assert.Contains("<form", cleared)
+        Dim noCph As String = _web.Fetch("job.aspx?job=J37&mode=list&cph=0").Body
+        Assert.StartsWith("No rights either", noCph)
+        Assert.DoesNotContain("secret content", noCph)
+        Assert.DoesNotContain("<form", noCph)
+        ' AgentHasRight hides every top-level control, its alert script included.
+        Assert.Equal("", _web.Fetch("job.aspx?job=J37&mode=common").Body)
+        Assert.Contains("secret content", _web.Fetch("job.aspx?job=J37&mode=none").Body)
+
+        Dim agent As New Structures.Agent("g", Enums.AgentType.SupportTicketCustomer, "3;4", "", "A", "B", "", Now, "", 0, "", Enums.Language.eng)
+        Assert.True(PageRights.HasRight(agent, 3))
+        Assert.False(PageRights.HasRight(agent, 5))
+        Assert.True(PageRights.HasRight(agent, 5, 4))
+        Assert.True(PageRights.HasRight(New Structures.Agent() With {.AgentType = Enums.AgentType.SuperAdmin}, 9))
+        Assert.True(PageRights.HasRight(True, New ArrayList, 1))
+        Assert.False(PageRights.HasRight(False, New ArrayList From {2}, 1))
+        Assert.True(PageRights.HasRight(False, New ArrayList From {2}, 1, 2))
+    End Sub
+
+    <Fact>
+    Public Sub J50_RequestImage_Thumbnail()
+        IO.Directory.CreateDirectory(IO.Path.Combine(_web.SiteDir, "static"))
+        Using bmp As New Drawing.Bitmap(200, 100)
+            bmp.Save(IO.Path.Combine(_web.SiteDir, "static", "pic.png"), Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim reply As WebHost.Reply = _web.Fetch("job.aspx?job=J50&url=" & Uri.EscapeDataString(_web.BaseUrl & "static/pic.png"))
+        Assert.Equal("image/png", reply.Headers("Content-Type").Split(";"c)(0))
+        Using img As Drawing.Image = Drawing.Image.FromStream(New IO.MemoryStream(reply.Bytes))
+            Assert.Equal(40, img.Width)
+            Assert.Equal(20, img.Height)
+        End Using
     End Sub
 End Class
