@@ -166,6 +166,31 @@ Public Class JobPage
             Case "J50"
                 HTTP.RequestImage(q("url"), 40, 40, True)
                 Response.End()
+            Case "J56"
+                HTTP.ResponseWrite(String.Join(vbLf, wsECBExchange.GetExchanges().Select(Function(r) r.Currency & "=" & r.Rate.ToString(System.Globalization.CultureInfo.InvariantCulture))))
+            Case "J57"
+                ' The test run trusts the stand-in's certificate for the https service.
+                Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender, cert, chain, errors) cert.GetCertHashString() = q("thumb")
+                Dim ip As String = q("ip")
+                Dim app As wsGeoIP.FreeGeoIP.GeoIpInfo = wsGeoIP.FreeGeoIP.GetGeoIpInfo(ip, 10)
+                Dim rh As wsGeoIP.RHCloud___DO_NOT_USE_IT.GeoIpInfo = wsGeoIP.RHCloud___DO_NOT_USE_IT.GetGeoIpInfo(ip, 10)
+                Dim lines As New List(Of String) From {
+                    String.Join("|", "app", app.HttpRequestStatusCode, app.IP, app.CountryCode, app.CountryName, app.RegionCode, app.RegionName, app.City, app.ZipCode, app.Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture), app.Longitude.ToString(System.Globalization.CultureInfo.InvariantCulture)),
+                    String.Join("|", "rh", rh.HttpRequestStatusCode, rh.IP, rh.CountryCode, rh.CountryName, rh.RegionCode, rh.RegionName, rh.City, rh.ZipCode, rh.Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture), rh.Longitude.ToString(System.Globalization.CultureInfo.InvariantCulture))}
+                Try
+                    Dim net As wsGeoIP.FreeGeoIP___DO_NOT_USE_IT.GeoIpInfo = wsGeoIP.FreeGeoIP___DO_NOT_USE_IT.GetGeoIpInfo(ip)
+                    lines.Add(String.Join("|", "net", net.IP, net.CountryCode, net.City, net.TimeZone, net.MetroCode, net.Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture)))
+                Catch ex As Exception
+                    lines.Add("net|" & ex.GetType().Name)
+                End Try
+                HTTP.ResponseWrite(String.Join(vbLf, lines))
+            Case "echo"
+                Dim posted As Byte() = New Byte(CInt(Request.InputStream.Length) - 1) {}
+                Request.InputStream.Read(posted, 0, posted.Length)
+                Response.Clear()
+                Response.ContentType = "application/octet-stream"
+                Response.BinaryWrite(posted)
+                Response.End()
             Case "J38"
                 Dim rm As System.Resources.ResourceManager = Global.HelpersBrileVia.Resources.GetResourceManager(0)
                 Dim label As New Label() With {.ID = "Greeting"}

@@ -13,7 +13,7 @@ Public Class MariaDb
     Public Sub New()
         Dim root As String = Path.Combine(Path.GetTempPath(), "hbv_mariadb_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(root)
-        Run("mariadb-install-db", String.Format("--no-defaults --datadir={0}/data --user=root --skip-test-db --auth-root-authentication-method=normal", root))
+        WebHost.RunTool("mariadb-install-db", String.Format("--no-defaults --datadir={0}/data --user=root --skip-test-db --auth-root-authentication-method=normal", root))
         Port = WebHost.FreePort()
         _server = Process.Start(New ProcessStartInfo("mariadbd", String.Format(
             "--no-defaults --datadir={0}/data --user=root --port={1} --bind-address=127.0.0.1 --socket={0}/mariadb.sock --pid-file={0}/mariadb.pid --skip-grant-tables --log-error={0}/error.log", root, Port)) With {.UseShellExecute = False})
@@ -21,19 +21,11 @@ Public Class MariaDb
         Do
             Threading.Thread.Sleep(500)
             Try
-                Run("mariadb", String.Format("--no-defaults -h127.0.0.1 -P{0} -uroot -e ""CREATE DATABASE IF NOT EXISTS hbv""", Port))
+                WebHost.RunTool("mariadb", String.Format("--no-defaults -h127.0.0.1 -P{0} -uroot -e ""CREATE DATABASE IF NOT EXISTS hbv""", Port))
                 Exit Do
             Catch ex As Exception When Now < deadline
             End Try
         Loop
-    End Sub
-
-    Private Shared Sub Run(fileName As String, arguments As String)
-        Using p As Process = Process.Start(New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-            Dim errors As String = p.StandardError.ReadToEnd() & p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            If p.ExitCode <> 0 Then Throw New InvalidOperationException(fileName & " failed: " & errors)
-        End Using
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
