@@ -66,7 +66,9 @@ Public Class WebTests
         Assert.Contains("2001/03/04", _web.Fetch("job.aspx?job=J31dt").Body)
         Assert.Equal("name=Bob", _web.Fetch("job.aspx?job=J31post", "data={""name"":""Bob""}").Body)
         Assert.StartsWith("done(", _web.Fetch("job.aspx?job=J31p&cb=done").Body)
-        Assert.Equal(500, _web.Fetch("job.aspx?job=J31p&cb=alert(1)").Status)
+        Dim badCallback As WebHost.Reply = _web.Fetch("job.aspx?job=J31p&cb=alert(1)")
+        Assert.Equal(500, badCallback.Status)
+        Assert.Contains("System.ArgumentException", badCallback.Body)
     End Sub
 
     <Fact>
