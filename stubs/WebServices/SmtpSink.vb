@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports System.Threading
 
 Public Class SmtpSink
     Public Class Message
@@ -19,20 +18,7 @@ Public Class SmtpSink
 
     ''' <summary>Starts listening and returns the port.</summary>
     Public Function Start() As Integer
-        _listener.Start()
-        Dim accepter As New Thread(Sub()
-                                       Do
-                                           Try
-                                               Dim client As TcpClient = _listener.AcceptTcpClient()
-                                               Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-                                               worker.Start()
-                                           Catch ex As SocketException
-                                               Exit Do
-                                           End Try
-                                       Loop
-                                   End Sub) With {.IsBackground = True}
-        accepter.Start()
-        Return CType(_listener.LocalEndpoint, IPEndPoint).Port
+        Return StandInServer.Listen(_listener, AddressOf Serve)
     End Function
 
     Public Sub [Stop]()

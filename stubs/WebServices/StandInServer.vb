@@ -33,21 +33,26 @@ Public Class StandInServer
 
     ''' <summary>Starts listening and returns the port.</summary>
     Public Function Start() As Integer
-        _listener.Start()
+        Return Listen(_listener, AddressOf Serve)
+    End Function
+
+    ''' <summary>Starts the listener and serves each connection on a thread of its own; returns the port.</summary>
+    Friend Shared Function Listen(listener As TcpListener, serve As Action(Of TcpClient)) As Integer
+        listener.Start()
         Dim accepter As New Thread(Sub()
                                        Do
                                            Dim client As TcpClient
                                            Try
-                                               client = _listener.AcceptTcpClient()
+                                               client = listener.AcceptTcpClient()
                                            Catch ex As SocketException
                                                Exit Do
                                            End Try
-                                           Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
+                                           Dim worker As New Thread(Sub() serve(client)) With {.IsBackground = True}
                                            worker.Start()
                                        Loop
                                    End Sub) With {.IsBackground = True}
         accepter.Start()
-        Return CType(_listener.LocalEndpoint, IPEndPoint).Port
+        Return CType(listener.LocalEndpoint, IPEndPoint).Port
     End Function
 
     Public Sub [Stop]()
