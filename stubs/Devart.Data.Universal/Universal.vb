@@ -133,12 +133,10 @@ Namespace Devart.Data.Universal
         Implements IDisposable
 
         Friend ReadOnly Inner As DbDataAdapter
-        Friend ReadOnly Provider As String
         Private _insert, _update, _delete As UniCommand
 
         Public Sub New(selectCommandText As String, connection As UniConnection)
-            Provider = connection.Provider.ToLowerInvariant()
-            If Provider = "mysql" Then
+            If TypeOf connection.Inner Is MySqlConnection Then
                 Inner = New MySqlDataAdapter(selectCommandText, DirectCast(connection.Inner, MySqlConnection))
             Else
                 Inner = New SqliteDataAdapter(selectCommandText, DirectCast(connection.Inner, SqliteConnection))
@@ -211,7 +209,7 @@ Namespace Devart.Data.Universal
         Private ReadOnly _inner As DbCommandBuilder
 
         Public Sub New(adapter As UniDataAdapter)
-            If adapter.Provider = "mysql" Then
+            If TypeOf adapter.Inner Is MySqlDataAdapter Then
                 _inner = New MySqlCommandBuilder(DirectCast(adapter.Inner, MySqlDataAdapter))
             Else
                 _inner = New SqliteCommandBuilder(DirectCast(adapter.Inner, SqliteDataAdapter))
