@@ -8,8 +8,6 @@ Public Class CaptchaImage
     Public Property Text As String
     Public Property Width As Integer
     Public Property Height As Integer
-    Public Property FontFamily As String = "Arial"
-    Public Property FontSize As Single = 24
 
     Public Sub New(text As String, width As Integer, height As Integer)
         Me.Text = text
@@ -19,6 +17,6 @@ Public Class CaptchaImage
 
     ''' <summary>A new Bitmap each call; the caller disposes it.</summary>
     Public Function RenderImage() As Bitmap
-        Return New Captcha2(Text, Width, Height, FontFamily, FontSize).Image
+        Return New Captcha2(Text, Width, Height, "Arial", 24).Image
     End Function
 End Class

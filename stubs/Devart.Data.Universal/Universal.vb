@@ -225,24 +225,6 @@ Namespace Devart.Data.Universal
             End Set
         End Property
 
-        Public Property QuotePrefix As String
-            Get
-                Return _inner.QuotePrefix
-            End Get
-            Set(value As String)
-                _inner.QuotePrefix = value
-            End Set
-        End Property
-
-        Public Property QuoteSuffix As String
-            Get
-                Return _inner.QuoteSuffix
-            End Get
-            Set(value As String)
-                _inner.QuoteSuffix = value
-            End Set
-        End Property
-
         Public Function GetInsertCommand() As UniCommand
             Return New UniCommand(_inner.GetInsertCommand())
         End Function

@@ -1,20 +1,12 @@
 ' Stand-in for System.Management (WMI), which Mono leaves unimplemented. Only the members that
 ' HelpersBrileVia calls, for the WMI classes it names. Each instance holds the properties that this
 ' machine tells through /proc and /sys; a property that Linux does not have is absent, and reading
-' it throws ManagementException, as WMI does for an unknown property.
+' it throws, as WMI does for an unknown property.
 Imports System.IO
 Imports System.Linq
 Imports System.Net.NetworkInformation
 
 Namespace System.Management
-
-    Public Class ManagementException
-        Inherits Exception
-
-        Public Sub New(message As String)
-            MyBase.New(message)
-        End Sub
-    End Class
 
     Public Class PropertyData
         Public ReadOnly Property Name As String
@@ -35,7 +27,7 @@ Namespace System.Management
 
         Default Public ReadOnly Property Item(propertyName As String) As PropertyData
             Get
-                If Not _values.ContainsKey(propertyName) Then Throw New ManagementException("Not found")
+                If Not _values.ContainsKey(propertyName) Then Throw New KeyNotFoundException("Not found: " & propertyName)
                 Return New PropertyData(propertyName, _values(propertyName))
             End Get
         End Property
@@ -79,11 +71,9 @@ Namespace System.Management
             Select Case _className.ToLowerInvariant()
                 Case "win32_processor" : rows = Processors()
                 Case "win32_diskdrive" : rows = Disks()
-                Case "win32_physicalmedia" : rows = Disks().Select(Function(d) New Dictionary(Of String, Object) From {{"Tag", d("DeviceID")}, {"SerialNumber", If(d.ContainsKey("SerialNumber"), d("SerialNumber"), Nothing)}})
-                Case "win32_logicaldisk" : rows = LogicalDisks()
                 Case "win32_networkadapterconfiguration" : rows = NetworkAdapters()
                 Case "win32_motherboarddevice" : rows = Motherboards()
-                Case Else : Throw New ManagementException("Invalid class " & _className)
+                Case Else : Throw New ArgumentException("Invalid class " & _className)
             End Select
             For Each row As Dictionary(Of String, Object) In rows
                 instances.Add(New ManagementObject(row))
@@ -140,16 +130,13 @@ Namespace System.Management
                     p("Family") = CUShort(family)
                     p("Level") = CUShort(family)
                     p("Stepping") = stepping.ToString()
-                    p("Caption") = String.Format("Intel64 Family {0} Model {1} Stepping {2}", family, model, stepping)
                     p("Architecture") = CUShort(If(IntPtr.Size = 8, 9, 0))
                 ElseIf get1(b, "CPU implementer") IsNot Nothing Then
                     ' Arm: ProcessorId carries the main ID register (MIDR) built from its fields.
                     Dim midr As Long = (Convert.ToInt64(b("CPU implementer"), 16) << 24) Or (Convert.ToInt64(b("CPU variant"), 16) << 20) Or (&HFL << 16) Or (Convert.ToInt64(b("CPU part"), 16) << 4) Or CLng(b("CPU revision"))
                     p("ProcessorId") = midr.ToString("X16")
-                    p("Caption") = String.Format("ARMv8 (64-bit) Family 8 Model {0} Revision {1}", b("CPU part"), b("CPU revision"))
                     p("Architecture") = CUShort(12)
                 End If
-                If p.ContainsKey("Caption") Then p("Description") = p("Caption")
                 Yield p
             Next
         End Function
@@ -163,13 +150,11 @@ Namespace System.Management
                 Dim d As New Dictionary(Of String, Object) From {
                     {"CreationClassName", "Win32_DiskDrive"}, {"SystemCreationClassName", "Win32_ComputerSystem"}, {"SystemName", Environment.MachineName},
                     {"DeviceID", "/dev/" & name}, {"Name", "/dev/" & name}, {"Index", index}, {"BytesPerSector", sectorSize},
-                    {"Size", CULng(ReadText(Path.Combine(dir, "size"))) * 512UL}, {"MediaLoaded", True}, {"Status", "OK"},
-                    {"MediaType", If(ReadText(Path.Combine(dir, "removable")) = "1", "Removable Media", "Fixed hard disk media")},
+                    {"Size", CULng(ReadText(Path.Combine(dir, "size"))) * 512UL}, {"Status", "OK"},
                     {"Partitions", CUInt(Directory.GetDirectories(dir).Count(Function(s) File.Exists(Path.Combine(s, "partition"))))},
                     {"Signature", MbrSignature("/dev/" & name)}}
                 Dim model As String = ReadText(Path.Combine(dir, "device", "model"))
                 d("Caption") = If(model, name)
-                d("Description") = "Disk drive"
                 If model IsNot Nothing Then d("Model") = model
                 Dim vendor As String = ReadText(Path.Combine(dir, "device", "vendor"))
                 If vendor IsNot Nothing Then d("Manufacturer") = vendor
@@ -196,20 +181,12 @@ Namespace System.Management
             End Try
         End Function
 
-        Private Shared Iterator Function LogicalDisks() As IEnumerable(Of Dictionary(Of String, Object))
-            For Each drive As DriveInfo In DriveInfo.GetDrives().Where(Function(d) d.IsReady AndAlso d.TotalSize > 0)
-                Yield New Dictionary(Of String, Object) From {
-                    {"Name", drive.Name}, {"DeviceID", drive.Name}, {"FileSystem", drive.DriveFormat},
-                    {"Size", CULng(drive.TotalSize)}, {"FreeSpace", CULng(drive.TotalFreeSpace)}}
-            Next
-        End Function
-
         Private Shared Iterator Function NetworkAdapters() As IEnumerable(Of Dictionary(Of String, Object))
             Dim index As UInteger = 0
             For Each dir As String In Directory.GetDirectories("/sys/class/net").OrderBy(Function(d) d)
                 Dim name As String = Path.GetFileName(dir)
                 Dim n As New Dictionary(Of String, Object) From {
-                    {"Caption", String.Format("[{0:00000000}] {1}", index, name)}, {"Description", name}, {"SettingID", name}, {"Index", index},
+                    {"Description", name}, {"SettingID", name}, {"Index", index},
                     {"InterfaceIndex", CUInt(ReadText(Path.Combine(dir, "ifindex")))}, {"MTU", CUInt(ReadText(Path.Combine(dir, "mtu")))},
                     {"IPEnabled", ReadText(Path.Combine(dir, "operstate")) <> "down"}}
                 Dim mac As String = ReadText(Path.Combine(dir, "address"))
@@ -226,7 +203,6 @@ Namespace System.Management
 
         Private Shared Iterator Function Motherboards() As IEnumerable(Of Dictionary(Of String, Object))
             Dim m As New Dictionary(Of String, Object) From {
-                {"Caption", "Motherboard"}, {"Description", "Motherboard"}, {"DeviceID", "Motherboard"}, {"Name", "Motherboard"},
                 {"CreationClassName", "Win32_MotherboardDevice"}, {"SystemCreationClassName", "Win32_ComputerSystem"},
                 {"SystemName", Environment.MachineName}, {"Status", "OK"}}
             Dim board As String = ReadText("/sys/class/dmi/id/board_name")

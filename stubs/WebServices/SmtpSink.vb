@@ -1,6 +1,6 @@
 ' Stand-in for an SMTP server: it accepts every message on 127.0.0.1 and keeps what arrived (the
 ' envelope sender, the recipients and the raw message), so that a caller can read it back. It
-' speaks the plain SMTP dialogue (HELO/EHLO, MAIL, RCPT, DATA, RSET, NOOP, QUIT); no TLS, no AUTH.
+' speaks the plain SMTP dialogue (EHLO, MAIL, RCPT, DATA, QUIT); no TLS, no AUTH.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -36,7 +36,7 @@ Public Class SmtpSink
                 If line Is Nothing Then Exit Do
                 Dim verb As String = line.Split(" "c)(0).ToUpperInvariant()
                 Select Case verb
-                    Case "HELO", "EHLO" : writer.WriteLine("250 localhost")
+                    Case "EHLO" : writer.WriteLine("250 localhost")
                     Case "MAIL"
                         current = New Message With {.Sender = Address(line)}
                         writer.WriteLine("250 OK")
@@ -56,7 +56,6 @@ Public Class SmtpSink
                             Messages.Add(current)
                         End SyncLock
                         writer.WriteLine("250 OK: queued")
-                    Case "RSET", "NOOP" : writer.WriteLine("250 OK")
                     Case "QUIT"
                         writer.WriteLine("221 Bye")
                         Exit Do

@@ -12,9 +12,7 @@ Imports WebSupergoo.ABCpdf9.Objects
 Namespace WebSupergoo.ABCpdf9
 
     Public Enum EngineType
-        [Default]
         MSHtml
-        Gecko
     End Enum
 
     Public Class XHtmlOptions
@@ -61,10 +59,7 @@ Namespace WebSupergoo.ABCpdf9
         Public Property Font As Integer
         Public Property PageNumber As Integer
 
-        Public Property Page As Integer
-            Get
-                Return PageNumber
-            End Get
+        Public WriteOnly Property Page As Integer
             Set(value As Integer)
                 PageNumber = value
             End Set
