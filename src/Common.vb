@@ -744,7 +744,7 @@ Public Class Common
                 ctrl.Visible = False
             Next
             If alertText > "" Then
-                Scripts.RegStartupScript(alertText, "")
+                mypage.Response.Write(Scripts.SetScriptTag(alertText))
             End If
         End If
         Return hasRight
@@ -876,7 +876,7 @@ Public Class Common
         For Each mo As ManagementObject In cls.GetInstances
             Try
                 Dim proccesorId As String = CStr(mo("ProcessorId"))
-                If Not IsNumeric(proccesorId) OrElse CInt(proccesorId) = 0 Then
+                If Not IsNumeric(proccesorId) OrElse CInt(proccesorId) <> 0 Then
                     If Not res.Contains(proccesorId) Then
                         res.Add(proccesorId)
                     End If
@@ -907,7 +907,7 @@ Public Class Common
             For Each prop In props
                 Try
                     Dim vleStr As String = CStr(mo(prop))
-                    If Not IsNumeric(vleStr) OrElse CInt(vleStr) = 0 Then
+                    If Not IsNumeric(vleStr) OrElse CInt(vleStr) <> 0 Then
                         ' Entries are HTML fragments with the value in bold, meant for direct
                         ' display.
                         res.Add(String.Format("{0}: <b>{1}</b>", prop, vleStr))

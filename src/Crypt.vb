@@ -645,7 +645,7 @@ Public Class Crypt
          Dim lenStr As Integer = Len(inString)
          Dim temp As New StringBuilder()
          For i As Integer = 1 To lenStr
-            temp.Append(Chr(lastKey Xor Asc(Mid(inString, i, 1))))
+            temp.Append(Chr((lastKey Mod 256) Xor Asc(Mid(inString, i, 1))))
          Next i
          Return temp.ToString
       End Function

@@ -23,7 +23,6 @@ Public Class ExceptionHandler
             sb.Append("<b>Inner exception:</b>")
         End If
 
-        sb.Append(If(isRootException, "Exception:", "Inner exception:"))
         sb.AppendLine()
         sb.AppendFormat("<span style='color:red'>{0}</span>", ex.Message)
         sb.AppendLine()

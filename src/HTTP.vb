@@ -135,7 +135,7 @@ Public Class HTTP
         If appendBOM And (buff IsNot Nothing AndAlso buff.Length > 0) Then
             Dim BOM() As Byte
             BOM = {Convert.ToByte(Chr(239)), Convert.ToByte(Chr(187)), Convert.ToByte(Chr(191))}
-            If buff(0) = BOM(0) And buff(1) = BOM(1) And buff(2) = BOM(2) Then
+            If buff(0) = BOM(0) AndAlso buff(1) = BOM(1) AndAlso buff(2) = BOM(2) Then
                 buff2 = buff
             Else
                 Array.Resize(buff2, BOM.Length + buff.Length)
@@ -336,7 +336,7 @@ Public Class HTTP
         End Try
     End Sub
 
-    Public Shared Sub RequestPostFromURL(postURL As String, postData() As Byte, timeout As Integer, ByRef responseData() As Byte, ByRef responseStatus As System.Net.HttpStatusCode, responseException As System.Exception)
+    Public Shared Sub RequestPostFromURL(postURL As String, postData() As Byte, timeout As Integer, ByRef responseData() As Byte, ByRef responseStatus As System.Net.HttpStatusCode, ByRef responseException As System.Exception)
         Dim req As System.Net.HttpWebRequest
         req = CType(System.Net.WebRequest.Create(postURL), System.Net.HttpWebRequest)
         req.Method = "POST"
@@ -388,6 +388,7 @@ Public Class HTTP
             Dim resp As System.Net.WebResponse = req.GetResponse()
             contentType = resp.ContentType
             buff = InOut.StreamToByteArray(resp.GetResponseStream, resp.ContentLength)
+            resp.Close()
         Catch ex As Exception
         End Try
 
@@ -401,7 +402,7 @@ Public Class HTTP
         Dim req = System.Net.WebRequest.Create(RequestUriString)
         Dim resp As System.Net.WebResponse = req.GetResponse()
         Dim br As System.IO.BinaryReader = New System.IO.BinaryReader(resp.GetResponseStream())
-        Dim fs As System.IO.FileStream = New System.IO.FileStream(SavePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite)
+        Dim fs As System.IO.FileStream = New System.IO.FileStream(SavePath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite)
         Dim bw As System.IO.BinaryWriter = New System.IO.BinaryWriter(fs)
 
         ' Bytes are copied one at a time until EndOfStreamException marks the end. Only that
@@ -453,7 +454,7 @@ Public Class HTTP
 
         Dim resp As System.Net.HttpWebResponse = CType(req.GetResponse(), System.Net.HttpWebResponse)
         Dim br As System.IO.BinaryReader = New System.IO.BinaryReader(resp.GetResponseStream())
-        Dim fs As System.IO.FileStream = New System.IO.FileStream(SavePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite)
+        Dim fs As System.IO.FileStream = New System.IO.FileStream(SavePath, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite)
         Dim bw As System.IO.BinaryWriter = New System.IO.BinaryWriter(fs)
 
         ' The page is saved as raw bytes with no charset decoding.
@@ -579,9 +580,9 @@ Public Class HTTP
         Dim st As New StringBuilder
         Dim qss() As String = Split(query, "&")
         For Each qs As String In qss
-            ' This is a prefix match against the lowercased pair, so "a" also removes "ab=3", and
-            ' an itemToRemove containing capitals never matches.
-            If qs > "" AndAlso Not qs.ToLower.StartsWith(itemToRemove) Then st.AppendFormat("&{0}", qs)
+            ' The lowercased name of the pair is matched whole, so "a" keeps "ab=3", and an
+            ' itemToRemove containing capitals never matches.
+            If qs > "" AndAlso qs.ToLower.Split("="c)(0) <> itemToRemove Then st.AppendFormat("&{0}", qs)
         Next
         query = st.ToString
     End Sub

@@ -60,8 +60,6 @@ Public Class InfoBox
         '
         ' infobox2 class definition
         Dim className_infobox2 = "infobox2"
-        ' This class name is a literal, not a parameter. The script below adds the same
-        ' literal, so the two must stay in step.
         sbCss.AppendFormat(".{0} {{", className_infobox2)
         sbCss.Append("width: 100%;")
         sbCss.Append("border: solid 1px gray;")
@@ -106,10 +104,8 @@ Public Class InfoBox
         sbJs.Append(crlf & "    if (!container) container = $('form');")
         sbJs.Append(crlf & "    if (!container) container = $('body');")
 
-        ' The classes added here are the literals infobox2, info and error. They match the
-        ' styles above only while the default class names are used.
         sbJs.AppendFormat(crlf & "var $divInfoBox = $('<div/>').html(html).addClass('{0}').addClass(type==0?'{1}':'{2}')", _
-                          "infobox2", "info", "error")
+                          className_infobox2, className_info, className_error)
 
         sbJs.Append(crlf & "    container.prepend($divInfoBox);")
 
@@ -147,7 +143,7 @@ Public Class InfoBox
         ' 3.3.5. output
         sbJs.Append("$(function(){")
         ' The timeout is given in seconds and sent in milliseconds, so 2.5 becomes 2500.
-        sbJs.AppendFormat("showInfobox('{0}', {1}, {2});", html, CInt(type), timeout * 1000)
+        sbJs.AppendFormat("showInfobox2('form', '{0}', {1}, {2});", html, CInt(type), timeout * 1000)
         sbJs.Append("});")
 
         ' 3.3.6. renew

@@ -49,7 +49,7 @@ Public Class PDF
 
         theDoc.MediaBox.String = _mediaBox
         ' Page 1 uses content1, which leaves room for the header. Chained pages use content2,
-        ' which reaches the top margin.
+        ' which reaches the top margin, unless the header is shown on every page.
         theDoc.Rect.String = _areaContent1
 
         thePage = theDoc.AddImageHtml(PDF.Layout.CSS.pContent & PDF.Layout.Content.pContent, True, 0, True)
@@ -58,7 +58,7 @@ Public Class PDF
         While theDoc.Chainable(thePage)
 
             theDoc.Page = theDoc.AddPage()
-            theDoc.Rect.String = _areaContent2
+            theDoc.Rect.String = If(PDF.Layout.Header.pShow AndAlso PDF.Layout.Header.pShowOnEveryPage, _areaContent1, _areaContent2)
             thePage = theDoc.AddImageToChain(thePage)
 
         End While
@@ -103,8 +103,8 @@ Public Class PDF
 
         ' Footer HTML gets no CSS prefix, unlike the content and the header.
         If PDF.Layout.Footer.pShow Then
+            theDoc.Rect.String = _areaFooter
             If PDF.Layout.Footer.pShowOnEveryPage Then
-                theDoc.Rect.String = _areaFooter
                 For currentPage = 1 To docNoOfPages
                     theDoc.PageNumber = currentPage
                     thePage = theDoc.AddImageHtml(PDF.Layout.Footer.pContent, False, 0, True)

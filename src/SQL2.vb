@@ -295,7 +295,7 @@ Public Class SQL2
             dbConn.Dispose()
             Return True
         Else
-            Return True
+            Return False
         End If
 
     End Function
@@ -1248,7 +1248,8 @@ Public Class SQL2
             If dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open Then
 
                 Dim DC As UniCommand = New UniCommand(query, dbConn)
-                retVal = CBool(DC.ExecuteNonQuery())
+                DC.ExecuteNonQuery()
+                retVal = True
 
                 dbConn.Close()
                 dbConn.Dispose()
@@ -1792,7 +1793,8 @@ Public Class SQL2
 
             If oleDBConn.State = ConnectionState.Open Then
                 Dim oleDBCmd As New OleDbCommand(query, oleDBConn)
-                retVal = CBool(oleDBCmd.ExecuteNonQuery())
+                oleDBCmd.ExecuteNonQuery()
+                retVal = True
 
                 oleDBConn.Close()
                 oleDBConn.Dispose()
@@ -2106,7 +2108,8 @@ Public Class SQL2
             If dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open Then
 
                 Dim DC As UniCommand = New UniCommand(query, dbConn)
-                retVal = CBool(DC.ExecuteNonQuery())
+                DC.ExecuteNonQuery()
+                retVal = True
 
                 dbConn.Close()
                 dbConn.Dispose()

@@ -36,6 +36,8 @@ Public Class Scripts
         ' CurrentHandler must be a Page that has a server-side head, or Header fails.
         Dim page As Page = HttpContext.Current.CurrentHandler
         If key = "" Then key = Common.NewGUID(8)
+        If page.Items.Contains("Scripts.Header." & key) Then Exit Sub
+        page.Items("Scripts.Header." & key) = script
         Dim ltr As New Literal()
         ltr.Text = SetScriptTag(script)
         page.Header.Controls.Add(ltr)
@@ -43,6 +45,8 @@ Public Class Scripts
     Public Shared Sub RegisterBlockHeader_WithoutScriptTAG(ByVal script As String, Optional ByVal key As String = "")
         Dim page As Page = HttpContext.Current.CurrentHandler
         If key = "" Then key = Common.NewGUID(8)
+        If page.Items.Contains("Scripts.Header." & key) Then Exit Sub
+        page.Items("Scripts.Header." & key) = script
         Dim ltr As New Literal()
         ltr.Text = script
         page.Header.Controls.Add(ltr)
@@ -74,7 +78,7 @@ Public Class Scripts
         End If
     End Sub
     Public Shared Sub SetInnerHTML(ByVal containerClientID As String, ByVal html As String, ByVal className As String, ByVal usingScriptManager As Boolean, ByVal jQuery As Boolean, Optional ByVal timeOut As Int32 = 0)
-        RegStartupScript(GetInnerHtmlScript(containerClientID:=containerClientID, html:=html, className:=className, jQuery:=jQuery, timeOut:=timeOut), usingScriptManager)
+        RegStartupScript(GetInnerHtmlScript(containerClientID:=containerClientID, html:=html, className:=className, jQuery:=jQuery, timeOut:=timeOut))
     End Sub
     Public Shared Function GetInnerHtmlScript(ByVal containerClientID As String, ByVal html As String, ByVal className As String, ByVal jQuery As Boolean, Optional ByVal timeOut As Int32 = 0) As String
         Dim s As New System.Text.StringBuilder()

@@ -63,6 +63,8 @@ Public Class Styles
         ' runat="server", or Header is Nothing.
         Dim pg As Page = DirectCast(Current.CurrentHandler, Page)
         If key = "" Then key = Common.NewGUID(8)
+        If pg.Items.Contains("Styles.Header." & key) Then Exit Sub
+        pg.Items("Styles.Header." & key) = css
         Dim literalCSS As New Literal()
         literalCSS.Text = SetStyleTag(css)
         pg.Header.Controls.Add(literalCSS)

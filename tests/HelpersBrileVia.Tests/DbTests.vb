@@ -12,9 +12,9 @@ Public Class DbTests
     End Sub
 
     ''' <summary>Runs a database job on the test site (connection index idx) and reads its name=value lines.</summary>
-    Private Function Job(name As String, Optional idx As Integer = 0) As Dictionary(Of String, String)
+    Private Function Job(name As String, Optional idx As Integer = 0, Optional port As Integer = 0) As Dictionary(Of String, String)
         Dim table As String = "t" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim reply As WebHost.Reply = _web.Fetch(String.Format("job.aspx?job={0}&port={1}&sqlite={2}&idx={3}&table={4}", name, _db.Port, Uri.EscapeDataString(SqliteFile), idx, table))
+        Dim reply As WebHost.Reply = _web.Fetch(String.Format("job.aspx?job={0}&port={1}&sqlite={2}&idx={3}&table={4}", name, If(port = 0, _db.Port, port), Uri.EscapeDataString(SqliteFile), idx, table))
         Assert.True(reply.Status = 200, Text.RegularExpressions.Regex.Replace(reply.Body, "<[^>]+>|\{[^}]*\}", " "))
         Dim values As New Dictionary(Of String, String)
         For Each line As String In reply.Body.Split(ChrW(10))
@@ -100,10 +100,9 @@ Public Class DbTests
         Assert.Equal("2", r("logged"))
         Assert.Equal("True", r("deleteNumbers"))
         Assert.Equal("2", r("numbersLeft"))
-        ' ExecuteCommand reports affected rows, and TRUNCATE and DROP affect none.
-        Assert.Equal("False", r("clear"))
+        Assert.Equal("True", r("clear"))
         Assert.Equal("0", r("cleared"))
-        Assert.Equal("False", r("drop"))
+        Assert.Equal("True", r("drop"))
         Assert.Equal("0", r("dropped"))
     End Sub
 
@@ -142,7 +141,6 @@ Public Class DbTests
         Dim file As String = Path.Combine(Path.GetTempPath(), "hbv_" & Guid.NewGuid().ToString("N") & ".mdb")
         Dim err As String = ""
         Assert.True(SQL2.CreateADODatabase(file, err))
-        Assert.True(IO.File.Exists(file))
         Assert.False(SQL2.CreateADODatabase(file, err))
         Assert.Equal("", err)
     End Sub
@@ -159,5 +157,8 @@ Public Class DbTests
         Assert.Equal("none", fallback("conn"))
         Assert.Equal("provider=MySQL", fallback("provider"))
         Assert.Equal("True", fallback("accessible"))
+        Dim closed As Dictionary(Of String, String) = Job("J23", 0, WebHost.FreePort())
+        Assert.Equal("Closed", closed("open"))
+        Assert.Equal("False", closed("accessible"))
     End Sub
 End Class

@@ -73,16 +73,17 @@ Public Class FileAndXmlTests
     <Fact>
     Public Sub FileInfoComparers_Sort()
         Dim dir As String = NewFolder()
-        File.WriteAllBytes(Path.Combine(dir, "big"), New Byte(99) {})
+        ' The smaller file is made first, so the newest-first order is the reverse of the size order.
         File.WriteAllBytes(Path.Combine(dir, "small"), New Byte(9) {})
-        File.SetCreationTime(Path.Combine(dir, "big"), #1/1/2020#)
+        Threading.Thread.Sleep(1100)
+        File.WriteAllBytes(Path.Combine(dir, "big"), New Byte(99) {})
         Dim files As FileInfo() = New DirectoryInfo(dir).GetFiles()
         Array.Sort(files, New Comparers.FileInfo.Size())
         Assert.Equal("small", files(0).Name)
         Array.Sort(files, New Comparers.FileInfo.CreationTime_DESC())
-        Assert.True(files(0).CreationTime >= files(1).CreationTime)
+        Assert.Equal("big", files(0).Name)
         Array.Sort(files, New Comparers.FileInfo.CreationTime_ASC())
-        Assert.True(files(0).CreationTime <= files(1).CreationTime)
+        Assert.Equal("small", files(0).Name)
     End Sub
 
     <Fact>

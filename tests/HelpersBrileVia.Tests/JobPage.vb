@@ -36,24 +36,29 @@ Public Class JobPage
             Case "J24"
                 Scripts.RegisterFileHeader(Me, "~/a.js", False)
                 Scripts.RegisterFileHeader(Me, "/b.js?v=1", "T1")
-                Scripts.RegisterBlockHeader("var headBlock = 1;")
-                Scripts.RegisterBlockHeader_WithoutScriptTAG("<meta name=""raw"" content=""1"">")
+                For i As Integer = 1 To 2
+                    Scripts.RegisterBlockHeader("var headBlock = 1;", "head")
+                    Scripts.RegisterBlockHeader_WithoutScriptTAG("<meta name=""raw"" content=""1"">", "raw")
+                Next
                 Scripts.RegisterClientScriptBlock("var clientBlock = 1;", "k1")
                 Scripts.RegStartupScript("var startup = 1;")
                 Scripts.SetInnerHTML("box1", "<b>it's</b>", "cls", True)
                 Scripts.SetInnerHTML(Nothing, "box2", "two", "cls", False)
                 Scripts.SetInnerHTML(New FakeAjaxManager(), "box3", "three", "cls", False)
                 Scripts.SetInnerHTML("box4", "four", "cls", False, False)
+                Scripts.SetInnerHTML("box5", "five", "cls", False, False)
             Case "J25"
                 Styles.RegisterStyleBlock(".a{color:red}")
+                Styles.RegisterStyleBlock(New Text.StringBuilder(".b{color:blue}"), "k")
                 Styles.RegisterStyleBlock(New Text.StringBuilder(".b{color:blue}"), "k")
                 Styles.RegisterStyleFile(Me, "~/s.css", True)
                 Styles.RegisterStyleFile(Me, "/t.css", "T2")
                 Styles.RegisterFavIcon(Me, "~/favicon.ico", "T3")
             Case "J26"
-                InfoBox.Init()
+                InfoBox.Init(1, "toastbox", "toastok", "toastbad")
+                InfoBox.Init(1, "toastbox", "toastok", "toastbad")
                 InfoBox.ShowInfobox("Saved!", InfoBox.InfoBoxType.Info, 3)
-                InfoBox.ShowInfobox2("box", "Second toast", InfoBox.InfoBoxType.Info, 3)
+                InfoBox.ShowInfobox2("#box", "Second toast", InfoBox.InfoBoxType.Info, 3)
             Case "J28"
                 SiteForm.Controls.Add(New ScriptManager())
                 Notification.DialogBox.InitDialogBox()
@@ -72,14 +77,17 @@ Public Class JobPage
                 jsonp.ResponseJSonpObject(New With {.A = 1}, q("cb"))
             Case "J33"
                 HTTP.ResponseBYTE("äbc", "file.txt", HTTP.ResponseType.Application_Octet__Stream, Text.Encoding.UTF8, True)
+            Case "J33short"
+                HTTP.ResponseBYTE("ok", "short.txt", HTTP.ResponseType.Application_Octet__Stream, Text.Encoding.UTF8, True)
             Case "J33path"
                 HTTP.ResponseString(HTTP.GetPhysicalApplicationPath())
             Case "J27"
                 SiteForm.Controls.Add(New ScriptManager())
-                Dim button As New Button() With {.ID = "delete"}
+                Dim button As New Button() With {.ID = "delete"}, leave As New Button() With {.ID = "leave"}
                 Container.Controls.Add(button)
+                Container.Controls.Add(leave)
                 jQueryUI.RegisterDialogConfirm(button, "Really delete?", "Yes", "No", True, "", "", True)
-                jQueryUI.RegisterDialogConfirm(button, "Leave now?", "Go", "Stay", False, "", "/next.aspx", False)
+                jQueryUI.RegisterDialogConfirm(leave, "Leave now?", "Go", "Stay", False, "", "/next.aspx", False)
                 jQueryUI.RegisterDialogConfirmPostBack2("b2", "b2$unique", "Post back?", "Ok", "Cancel")
                 jQueryUI.RegisterDialogAlert("Alert body", "Close", "/home.aspx", 300, True, True)
                 jQueryUI.RegisterDialogLockPage("locker", "Locked page")
@@ -161,7 +169,7 @@ Public Class JobPage
                 Select Case q("mode")
                     Case "agent" : PageRights.HasPageRights(agent, 0, 0, "No rights here", panelbar)
                     Case "list" : PageRights.HasPageRights(False, New ArrayList From {1}, 2, 3, "No rights either")
-                    Case "common" : Common.AgentHasRight(False, New ArrayList From {1}, "Denied!", 2)
+                    Case "common" : Common.AgentHasRight(False, New ArrayList From {1}, "alert('Denied!');", 2)
                 End Select
             Case "J50"
                 HTTP.RequestImage(q("url"), 40, 40, True)

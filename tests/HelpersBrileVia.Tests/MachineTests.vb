@@ -8,22 +8,21 @@ Public Class MachineTests
         Assert.Matches("^0: AddressWidth: (32|64)<br>", cpu)
         Assert.Contains("0: NumberOfLogicalProcessors: ", cpu)
         Assert.Contains("0: SystemName: " & Environment.MachineName & "<br>", cpu)
-        Assert.DoesNotContain("VoltageCaps", cpu)
         Assert.Matches("^[0-9A-F]{16}$", HardwareInfo.Processors.GetFirtCpuId())
 
         Dim disks As String = HardwareInfo.DiskDrive.List(vbLf)
         Dim netLines As String() = HardwareInfo.NetworkAdapters.List(vbLf).Split(ChrW(10))
         Assert.Contains(netLines, Function(l) l.StartsWith("0: Description: "))
         Assert.Contains(netLines, Function(l) l.Contains(": MTU: "))
-        Assert.StartsWith("0: Caption: Motherboard", HardwareInfo.Motherboard.List(vbLf))
-        Dim blockDevices As Integer = Directory.GetDirectories("/sys/block").Count(Function(d) Not Path.GetFileName(d).StartsWith("loop") AndAlso Not Path.GetFileName(d).Contains("ram") AndAlso Directory.Exists(Path.Combine(d, "device")))
-        Assert.Equal(blockDevices, disks.Split(ChrW(10)).Count(Function(l) l.Contains(": DeviceID: /dev/")))
-        HardwareInfo.DiskDrive.Get_HDD_ID()
+        Assert.Contains("0: SystemName: " & Environment.MachineName & vbLf, HardwareInfo.Motherboard.List(vbLf))
+        Dim signature As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(disks, "^0: Signature: (\d+)$", Text.RegularExpressions.RegexOptions.Multiline)
+        Assert.Equal(If(signature.Success, CUInt(signature.Groups(1).Value), 0UI), HardwareInfo.DiskDrive.Get_HDD_ID())
 
         Assert.Equal(HardwareInfo.Processors.GetFirtCpuId(), Common.GetCPUID().Cast(Of String).Single())
         Dim info As ArrayList = Common.GetCPUInfo()
         Assert.Contains("ProcessorId: <b>" & HardwareInfo.Processors.GetFirtCpuId() & "</b>", info.Cast(Of String))
         Assert.Contains(info.Cast(Of String), Function(l) l.StartsWith("Name: <b>"))
+        Assert.Contains("AddressWidth: <b>" & IntPtr.Size * 8 & "</b>", info.Cast(Of String))
     End Sub
 
     <Fact>

@@ -76,29 +76,36 @@ Public Class HttpClientTests
         HTTP.RequestPostFromURL(_web.BaseUrl & "job.aspx?job=echo", New Byte() {4, 5, 6}, 10, answer, postStatus, Nothing)
         Assert.Equal(Net.HttpStatusCode.OK, postStatus)
         Assert.Equal(New Byte() {4, 5, 6}, answer)
-        HTTP.RequestPostFromURL(_web.BaseUrl & "static/page.txt", New Byte() {1}, 10, answer, postStatus, Nothing)
+        Dim postError As Exception = Nothing
+        HTTP.RequestPostFromURL(_web.BaseUrl & "static/page.txt", New Byte() {1}, 10, answer, postStatus, postError)
         Assert.Equal(Net.HttpStatusCode.InternalServerError, postStatus)
+        Assert.IsType(Of Net.WebException)(postError)
 
         Dim contentType As String = ""
-        Assert.Equal("static page", Text.Encoding.UTF8.GetString(HTTP.RequestBytes(url, "", "", "", 10, contentType)))
+        ' Each call gives its connection back, so a third call to the host is not left waiting.
+        For i As Integer = 1 To 3
+            Assert.Equal("static page", Text.Encoding.UTF8.GetString(HTTP.RequestBytes(url, "", "", "", 5, contentType)))
+        Next
         Assert.Equal("text/plain", contentType)
         Assert.Null(HTTP.RequestBytes(_web.BaseUrl & "static/missing.txt", "", "", "", 10, contentType))
 
         Dim saved As String = Path.GetTempFileName()
+        File.WriteAllBytes(saved, New Byte(1999) {})
         Assert.True(HTTP.DownloadFromURL(url, saved))
         Assert.Equal("static page", File.ReadAllText(saved))
         Assert.Equal("static page", Text.Encoding.UTF8.GetString(HTTP.DownloadFromURL(url)))
         Assert.Null(HTTP.DownloadFromURL(_web.BaseUrl & "static/missing.txt"))
         Dim html As String = Path.GetTempFileName()
-        Assert.True(HTTP.SaveHTML(_web.BaseUrl & "job.aspx?job=J26", html))
-        Assert.Contains("Saved!", File.ReadAllText(html))
+        File.WriteAllBytes(html, New Byte(1999) {})
+        Assert.True(HTTP.SaveHTML(url, html))
+        Assert.Equal("static page", File.ReadAllText(html))
     End Sub
 
     <Fact>
     Public Sub QueryHelpers()
         Dim query As String = "?a=1&ab=3&b=2"
         HTTP.GetQueryString(query, "a")
-        Assert.Equal("&b=2", query)
+        Assert.Equal("&ab=3&b=2", query)
         Assert.Equal("2", HTTP.GetQueryParamValue("a=1&b=2", "b", ""))
         Assert.Null(HTTP.GetQueryParamValue("a=1", "x", ""))
         Assert.Equal("?a=1&b=x+y", HTTP.ReplaceQueryParam("a=1&b=2", "b", "x y"))

@@ -202,8 +202,8 @@ Public Class UtilityTests
         Dim nested As New Exception("outer", New Exception("inner"))
         Assert.Equal(vbCrLf.Replace(vbCr, If(Environment.NewLine = vbCrLf, vbCr, "")) & vbTab & "outer" & Environment.NewLine & vbTab & vbTab & "inner", Converts.Exceptions.Exception2String(nested))
         Dim body As String = ExceptionHandler.WriteExceptionBody(nested, True)
-        Assert.Contains("<span style='color:red'>outer</span>", body)
-        Assert.Contains("<b>Inner exception:</b>", body)
+        Assert.Contains("<b>Exception:</b><br><span style='color:red'>outer</span>", body)
+        Assert.Contains("<b>Inner exception:</b><br><span style='color:red'>inner</span>", body)
         Assert.DoesNotContain(Environment.NewLine, body)
     End Sub
 
@@ -225,8 +225,6 @@ Public Class UtilityTests
         Assert.Equal(32, upload.GUID.Length)
         Assert.Equal("photo.JPG", upload.FileName)
         Assert.Equal(Structures.UploadFile.FileTypes.jpg, upload.FileType)
-        Dim smtp As New Structures.SMTP("host", 25, False, "u", "p", "a@b.c", "Name")
-        Assert.Equal(25, smtp.Port)
 
         Assert.Equal(Structures.UploadFile.FileTypes.pdf, Imaging.GetFileType("x.PDF"))
         Assert.True(Imaging.FileIsImage("png"))

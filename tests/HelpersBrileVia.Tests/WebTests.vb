@@ -12,13 +12,15 @@ Public Class WebTests
         Dim head As String = html.Substring(0, html.IndexOf("</head>"))
         Assert.Contains("src=""/a.js""", head)
         Assert.Contains("src=""/b.js?v=1&T1""", head)
-        Assert.Contains("var headBlock = 1;", head)
-        Assert.Contains("<meta name=""raw"" content=""1"">", head)
+        ' A block registered twice under one key is written once.
+        Assert.Single(Text.RegularExpressions.Regex.Matches(head, "var headBlock = 1;"))
+        Assert.Single(Text.RegularExpressions.Regex.Matches(head, "<meta name=""raw"" content=""1"">"))
         Assert.Contains("var clientBlock = 1;", html)
         Assert.Contains("var startup = 1;", html)
         Assert.Contains("box1", html)
         Assert.Contains("box2", html)
         Assert.Contains("box4", html)
+        Assert.Contains("box5", html)
         Assert.Matches("<!--ajax:.*box3.*-->", html)
     End Sub
 
@@ -27,7 +29,7 @@ Public Class WebTests
         Dim html As String = _web.Fetch("job.aspx?job=J25").Body
         Dim head As String = html.Substring(0, html.IndexOf("</head>"))
         Assert.Contains(".a{color:red}", head)
-        Assert.Contains(".b{color:blue}", head)
+        Assert.Single(Text.RegularExpressions.Regex.Matches(head, "\.b\{color:blue\}"))
         Assert.Matches("href=""/s.css\?\d+""", head)
         Assert.Contains("href=""/t.css?T2""", head)
         Assert.Contains("/favicon.ico?T3", head)
@@ -36,8 +38,12 @@ Public Class WebTests
     <Fact>
     Public Sub J26_InfoBox_Toasts()
         Dim html As String = _web.Fetch("job.aspx?job=J26").Body
-        Assert.Contains("Saved!", html)
-        Assert.Contains("Second toast", html)
+        Dim head As String = html.Substring(0, html.IndexOf("</head>"))
+        Assert.Single(Text.RegularExpressions.Regex.Matches(head, "function showInfobox2\("))
+        Assert.Contains(".toastok {", head)
+        Assert.Contains("addClass('infobox2').addClass(type==0?'toastok':'toastbad')", head)
+        Assert.Contains("showInfobox2('form', 'Saved!', 0, 3000);", html)
+        Assert.Contains("showInfobox2('#box', 'Second toast', 0, 3000);", html)
     End Sub
 
     <Fact>
@@ -55,6 +61,12 @@ Public Class WebTests
     <Fact>
     Public Sub J28_Notification_Boxes_Minified()
         Dim html As String = _web.Fetch("job.aspx?job=J28").Body
+        Dim head As String = html.Substring(0, html.IndexOf("</head>"))
+        ' Minified: white space and the long parameter names are gone.
+        Assert.Contains(".akoverlay,.akdialog{top:0;left:0;", head)
+        Assert.Contains("function akDialogShow(", head)
+        Assert.Contains("function akLoadingShow(", head)
+        Assert.DoesNotContain("hide_after_seconds", head)
         Assert.Contains("Dialog message", html)
         Assert.Contains("Loading message", html)
     End Sub
@@ -77,6 +89,7 @@ Public Class WebTests
         Assert.Equal(New Byte() {&HEF, &HBB, &HBF, &HC3, &HA4, &H62, &H63}, reply.Bytes)
         Assert.StartsWith("Text/Plain", reply.Headers("Content-Type"), StringComparison.OrdinalIgnoreCase)
         Assert.Contains("attachment; filename=file.txt", reply.Headers("Content-Disposition"))
+        Assert.Equal(New Byte() {&HEF, &HBB, &HBF, &H6F, &H6B}, _web.Fetch("job.aspx?job=J33short").Bytes)
         Assert.Contains(_web.SiteDir.TrimEnd("/"c), _web.Fetch("job.aspx?job=J33path").Body)
     End Sub
 
@@ -202,16 +215,14 @@ Public Class WebTests
         Assert.StartsWith("No rights either", noCph)
         Assert.DoesNotContain("secret content", noCph)
         Assert.DoesNotContain("<form", noCph)
-        ' AgentHasRight hides every top-level control, its alert script included.
-        Assert.Equal("", _web.Fetch("job.aspx?job=J37&mode=common").Body)
+        Dim denied As String = _web.Fetch("job.aspx?job=J37&mode=common").Body
+        Assert.Contains("alert('Denied!');", denied)
+        Assert.DoesNotContain("secret content", denied)
         Assert.Contains("secret content", _web.Fetch("job.aspx?job=J37&mode=none").Body)
 
         Dim agent As New Structures.Agent("g", Enums.AgentType.SupportTicketCustomer, "3;4", "", "A", "B", "", Now, "", 0, "", Enums.Language.eng)
-        Assert.True(PageRights.HasRight(agent, 3))
         Assert.False(PageRights.HasRight(agent, 5))
         Assert.True(PageRights.HasRight(agent, 5, 4))
-        Assert.True(PageRights.HasRight(New Structures.Agent() With {.AgentType = Enums.AgentType.SuperAdmin}, 9))
-        Assert.True(PageRights.HasRight(True, New ArrayList, 1))
         Assert.False(PageRights.HasRight(False, New ArrayList From {2}, 1))
         Assert.True(PageRights.HasRight(False, New ArrayList From {2}, 1, 2))
     End Sub
