@@ -34,8 +34,8 @@ Public Class DefaultPage
         MyBase.OnLoad(e)
         Styles.RegisterStyleBlock("body { font-family: sans-serif; margin: 2em; } h1 { color: #2a6; }")
         Scripts.RegStartupScript("document.title = 'HelpersBrileVia example';")
-        ' The toast runs on jQuery, which the browser loads from its CDN.
-        Scripts.RegisterFileHeader(Me, "https://code.jquery.com/jquery-3.7.1.min.js", False)
+        ' The toast runs on jQuery, which the example's nginx serves from this machine (Debian's libjs-jquery).
+        Scripts.RegisterFileHeader(Me, "/javascript/jquery/jquery.min.js", False)
         InfoBox.Init()
         InfoBox.ShowInfobox("Page loaded", InfoBox.InfoBoxType.Info, 3)
     End Sub

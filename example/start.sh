@@ -14,6 +14,7 @@ http {
   client_body_temp_path $run/tmp; fastcgi_temp_path $run/tmp; proxy_temp_path $run/tmp; uwsgi_temp_path $run/tmp; scgi_temp_path $run/tmp;
   server {
     listen 127.0.0.1:$port;
+    location /javascript/ { alias /usr/share/javascript/; }
     location / {
       root $here; fastcgi_pass 127.0.0.1:$fcgi; include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO ""; fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
