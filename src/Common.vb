@@ -285,7 +285,7 @@ Public Class Common
                     ' A '+' is allowed only as the first character. '.', '-', '/', '(' and ')' may
                     ' not come first, and parentheses must both be present or both absent. Their
                     ' order is not checked.
-                    If inStr.IndexOf("+") > 0 Then Return False
+                    If inStr.LastIndexOf("+") > 0 Then Return False
                     If inStr.IndexOf(".") = 0 Then Return False
                     If inStr.IndexOf("-") = 0 Then Return False
                     If inStr.IndexOf("/") = 0 Then Return False
@@ -861,7 +861,7 @@ Public Class Common
             ' a culture identifier (LCID). Every Enums.Language value must therefore be a valid
             ' LCID, or the constructor throws.
             outStr = inDate.ToString("", New CultureInfo(languageCode))
-            If Not appendTime Then outStr = Split(outStr, " ")(0)
+            If Not appendTime Then outStr = inDate.ToString("d", New CultureInfo(languageCode))
         End If
         Return outStr
     End Function
@@ -876,7 +876,7 @@ Public Class Common
         For Each mo As ManagementObject In cls.GetInstances
             Try
                 Dim proccesorId As String = CStr(mo("ProcessorId"))
-                If Not IsNumeric(proccesorId) OrElse CInt(proccesorId) <> 0 Then
+                If Not IsNumeric(proccesorId) OrElse CDbl(proccesorId) <> 0 Then
                     If Not res.Contains(proccesorId) Then
                         res.Add(proccesorId)
                     End If
@@ -907,16 +907,15 @@ Public Class Common
             For Each prop In props
                 Try
                     Dim vleStr As String = CStr(mo(prop))
-                    If Not IsNumeric(vleStr) OrElse CInt(vleStr) <> 0 Then
+                    If Not IsNumeric(vleStr) OrElse CDbl(vleStr) <> 0 Then
                         ' Entries are HTML fragments with the value in bold, meant for direct
                         ' display.
                         res.Add(String.Format("{0}: <b>{1}</b>", prop, vleStr))
                     End If
                 Catch
                 End Try
-                mo.Dispose()
             Next
-
+            mo.Dispose()
         Next
         cls.Dispose()
         cls = Nothing

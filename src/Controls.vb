@@ -46,7 +46,7 @@ Public Class Controls
     ''' </summary>
     Public Shared Sub SetSelectedItem(ByRef dropDownControl As RadioButtonList, value As String)
         Dim oListItem As ListItem = dropDownControl.Items.FindByValue(value)
-        If Not oListItem Is Nothing Then oListItem.Selected = True
+        If Not oListItem Is Nothing Then dropDownControl.ClearSelection() : oListItem.Selected = True
     End Sub
 
     Public Class Button

@@ -187,7 +187,7 @@ Public Class Crypt
       ''' </summary>
       Public Shared Function CreateKeyPair() As KeyPair
          Dim providerParams As CspParameters = New CspParameters With {.ProviderType = 1}
-         Dim RSA As RSACryptoServiceProvider = New RSACryptoServiceProvider(1024, providerParams)
+         Dim RSA As RSACryptoServiceProvider = New RSACryptoServiceProvider(2048, providerParams)
          Dim keyPair As KeyPair = New KeyPair With {
      .PublicKey = Convert.ToBase64String(RSA.ExportCspBlob(False)),
      .PrivateKey = Convert.ToBase64String(RSA.ExportCspBlob(True))

@@ -153,7 +153,7 @@ Partial Public Class Data
         Dim properties As PropertyDescriptorCollection = TypeDescriptor.GetProperties(GetType(T))
         Dim table As New DataTable(GetType(T).Name)
         For Each [property] As PropertyDescriptor In properties
-            table.Columns.Add([property].Name, [property].PropertyType)
+            table.Columns.Add([property].Name, If(Nullable.GetUnderlyingType([property].PropertyType), [property].PropertyType))
         Next
         Dim values As Object() = New Object(properties.Count - 1) {}
         For Each item As T In list
@@ -189,7 +189,7 @@ Partial Public Class Data
                     Dim value As Object = Nothing
                     If (TypeOf getValue Is Byte) Then
                         value = CType(getValue, Boolean)
-                    ElseIf (TypeOf getValue Is Int64) Then
+                    ElseIf (TypeOf getValue Is Int64) AndAlso prop.PropertyType IsNot GetType(Int64) Then
                         value = CType(getValue, Integer)
                     ElseIf prop.PropertyType Is GetType(Int32) Then
                         value = CType(getValue, Integer)
@@ -399,7 +399,7 @@ Partial Public Class Data
                 'check if property is enum type
                 If propertyInfoType.IsEnum Then
                     'convert to enum type
-                    propertyInfo.SetValue(objT, [Enum].ToObject(propertyInfo.PropertyType, CInt(queryStringAsCollection.Item(propertyInfo.Name))), Nothing)
+                    propertyInfo.SetValue(objT, [Enum].ToObject(propertyInfoType, CInt(queryStringAsCollection.Item(propertyInfo.Name))), Nothing)
                 Else
                     propertyInfo.SetValue(objT, Convert.ChangeType(queryStringAsCollection.Item(propertyInfo.Name), propertyInfoType), Nothing)
                 End If

@@ -2,6 +2,9 @@ Imports System.IO
 Imports System.Xml
 Imports System.Xml.Serialization
 Partial Public Class Data
+    ' One serializer for each list item type: a serializer built with extra types is not cached by the framework.
+    Private Shared ReadOnly ArrayListSerializers As New System.Collections.Concurrent.ConcurrentDictionary(Of Type, XmlSerializer)
+
     ' <param name="xmlStream">Stream of type FileStream or MemoryStream</param>
     Public Shared Function XmlToDataset(ByVal xmlStream As Stream) As DataSet
         Dim ds As New DataSet()
@@ -9,7 +12,8 @@ Partial Public Class Data
 
         Try
             ds.ReadXml(strmR)
-        Catch ex As Exception
+        Catch
+            Throw
         Finally
             strmR.Close()
             strmR.Dispose()
@@ -39,7 +43,7 @@ Partial Public Class Data
 
         extraTypes(0) = typeofListObjects
 
-        Dim ser As New XmlSerializer(GetType(ArrayList), extraTypes)
+        Dim ser As XmlSerializer = ArrayListSerializers.GetOrAdd(typeofListObjects, Function(t) New XmlSerializer(GetType(ArrayList), extraTypes))
 
         Dim ms As New MemoryStream()
 
@@ -74,7 +78,7 @@ Partial Public Class Data
 
         extraTypes(0) = typeofListObjects
 
-        Dim ser As New XmlSerializer(GetType(ArrayList), extraTypes)
+        Dim ser As XmlSerializer = ArrayListSerializers.GetOrAdd(typeofListObjects, Function(t) New XmlSerializer(GetType(ArrayList), extraTypes))
         Dim reader As XmlReader = XmlReader.Create(New StringReader(serializedData))
 
         Try

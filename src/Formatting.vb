@@ -13,11 +13,11 @@ Public Class Formatting
             If inDate.Year = 1899 Then
                 outFormatedDate = "---"
             Else
-                Dim inFormatedDate As String = inDate.ToString("", New System.Globalization.CultureInfo(CInt(langCode)))
+                Dim culture As New System.Globalization.CultureInfo(CInt(langCode))
 
-                Dim arrDateParts As String() = Split(inFormatedDate, " ")
-                Dim datePart As String = arrDateParts(0)
-                Dim dateTimePart As String = arrDateParts(1)
+                ' The culture's short date and long time, the two halves of its general pattern.
+                Dim datePart As String = inDate.ToString("d", culture)
+                Dim dateTimePart As String = inDate.ToString("T", culture)
 
                 Dim arrHourParts As String() = Split(dateTimePart, ":")
 
@@ -103,7 +103,7 @@ Public Class Formatting
             Dim g4 As String = inGUID.Substring(16, 4)
             Dim g5 As String = inGUID.Substring(20, 12)
 
-            Dim outGuid As String = String.Format("{{{0}{1}-{2}-{3}-{4}-{5}}}", g_0, g1, g2, g3, g4, g5)
+            Dim outGuid As String = String.Format("{0}{1}-{2}-{3}-{4}-{5}}}", g_0, g1, g2, g3, g4, g5)
 
             Return outGuid
         End If

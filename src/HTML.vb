@@ -225,7 +225,7 @@ Public Class HTML
                 tbl.Rows.Add(New System.Web.UI.WebControls.TableRow())
 
                 For Each c As System.Data.DataColumn In dt.Columns
-                    tbl.Rows(tbl.Rows.Count - 1).Cells.Add(New System.Web.UI.WebControls.TableCell With {.Text = dr(c.ColumnName)})
+                    tbl.Rows(tbl.Rows.Count - 1).Cells.Add(New System.Web.UI.WebControls.TableCell With {.Text = dr(c.ColumnName).ToString()})
                 Next
 
             Next

@@ -273,6 +273,7 @@ Public Class HTTP
                 Dim webResp As System.Net.HttpWebResponse
                 webResp = CType(wex.Response, System.Net.HttpWebResponse)
                 statusCode = webResp.StatusCode
+                webResp.Close()
             Catch ex As Exception
                 statusCode = Net.HttpStatusCode.NotFound
             End Try
@@ -389,6 +390,8 @@ Public Class HTTP
             contentType = resp.ContentType
             buff = InOut.StreamToByteArray(resp.GetResponseStream, resp.ContentLength)
             resp.Close()
+        Catch ex As Net.WebException
+            If ex.Response IsNot Nothing Then ex.Response.Close()
         Catch ex As Exception
         End Try
 
@@ -555,14 +558,17 @@ Public Class HTTP
         Else
             miniatura.Save(objResp.OutputStream, fmt)
         End If
+        g.Dispose()
+        miniatura.Dispose()
+        resp.Close()
     End Sub
 
     Public Shared Function GetLocalHostAddress() As String
         Dim ret As String = "localhost"
         Dim hostName As String = HttpContext.Current.Request.ServerVariables("HTTP_HOST")
-        ' The host name is resolved, then its canonical name is resolved again. The last IPv4
+        ' The host name, without its port, is resolved, then its canonical name is resolved again. The last IPv4
         ' address in the list wins, and "localhost" is returned when none exists.
-        Dim iphe As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(hostName)
+        Dim iphe As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(New Uri("http://" & hostName).DnsSafeHost)
         Dim hn As String = iphe.HostName
         iphe = System.Net.Dns.GetHostEntry(hn)
         For Each ipa As System.Net.IPAddress In iphe.AddressList

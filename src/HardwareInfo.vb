@@ -35,7 +35,7 @@ Public Class HardwareInfo
         ' This picks the private enum that lists which properties of the chosen WMI class are
         ' printed.
         Select Case className
-            Case ManagmentClassName.Win32_DiskDrive
+            Case ManagmentClassName.Win32_DiskDrive, ManagmentClassName.Win32_PhysicalMedia
                 enumPropType = GetType(Properties_DiskDrive)
             Case ManagmentClassName.Win32_NetworkAdapterConfiguration
                 enumPropType = GetType(Properties_NetworkAdapter)
@@ -63,6 +63,7 @@ Public Class HardwareInfo
                 End Try
             Next
         Next
+        mc.Dispose()
 
         Return sb.ToString
     End Function

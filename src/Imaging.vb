@@ -49,15 +49,12 @@ Public Class Imaging
             width = img.Width
             height = img.Height
         Else
-            ' The ratio is the image's short side over its long side, and it shrinks the box
-            ' side across the short side. For example, a 1000x500 image in a 200x200 box gives
-            ' a ratio of 0.5 and a 200x100 result.
-            Dim ratio As Double = CDbl(Math.Min(img.Width, img.Height)) / CDbl(Math.Max(img.Width, img.Height))
-            If img.Width > img.Height Then
-                height = Convert.ToInt32(height * ratio)
-            Else
-                width = Convert.ToInt32(width * ratio)
-            End If
+            ' The ratio is the smaller of the box's scales across each side, so the image keeps its
+            ' shape. For example, a 1000x500 image in a 200x200 box gives a ratio of 0.2 and a
+            ' 200x100 result; in a 400x100 box, 0.2 and a 200x100 result too.
+            Dim ratio As Double = Math.Min(width / CDbl(img.Width), height / CDbl(img.Height))
+            width = Math.Max(1, Convert.ToInt32(img.Width * ratio))
+            height = Math.Max(1, Convert.ToInt32(img.Height * ratio))
         End If
 
         Dim bitmapToReturn As New Bitmap(width, height)
@@ -85,12 +82,9 @@ Public Class Imaging
             width = img.Width
             height = img.Height
         Else
-            Dim ratio As Double = CDbl(Math.Min(img.Width, img.Height)) / CDbl(Math.Max(img.Width, img.Height))
-            If img.Width > img.Height Then
-                height = Convert.ToInt32(height * ratio)
-            Else
-                width = Convert.ToInt32(width * ratio)
-            End If
+            Dim ratio As Double = Math.Min(width / CDbl(img.Width), height / CDbl(img.Height))
+            width = Math.Max(1, Convert.ToInt32(img.Width * ratio))
+            height = Math.Max(1, Convert.ToInt32(img.Height * ratio))
         End If
 
         Dim bitmapToReturn As New Bitmap(width, height)

@@ -305,7 +305,7 @@ Public Class InOut
         Try
             fs = New System.IO.FileStream(inFilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Catch ex As Exception
-            err1 = String.Format("Cannot open file ""{0}""!\n\n{1}", inFilePath, ex.Message)
+            err1 = String.Format("Cannot open file ""{0}""!" & vbLf & vbLf & "{1}", inFilePath, ex.Message)
         End Try
 
         ' CONVERT

@@ -101,8 +101,8 @@ Public Class InfoBox
         ' box with no positive timeout stays until it is clicked.
         sbJs.Append(crlf & "    if (type==0 && !parseInt(timeout)>0) timeout=3000;")
         sbJs.Append(crlf & "    var container = $(containerSelector);")
-        sbJs.Append(crlf & "    if (!container) container = $('form');")
-        sbJs.Append(crlf & "    if (!container) container = $('body');")
+        sbJs.Append(crlf & "    if (!container.length) container = $('form');")
+        sbJs.Append(crlf & "    if (!container.length) container = $('body');")
 
         sbJs.AppendFormat(crlf & "var $divInfoBox = $('<div/>').html(html).addClass('{0}').addClass(type==0?'{1}':'{2}')", _
                           className_infobox2, className_info, className_error)
@@ -136,9 +136,10 @@ Public Class InfoBox
 
         Dim sbJs As New Text.StringBuilder
 
-        ' 3.3.4. sanitize html content: quotes and apostrophes
+        ' 3.3.4. sanitize html content: quotes and apostrophes, then backslashes and line breaks for the script literal
         html = Replace(html, """", "&quot;")
         html = Replace(html, "'", "&#39;")
+        html = HttpUtility.JavaScriptStringEncode(html)
 
         ' 3.3.5. output
         sbJs.Append("$(function(){")
@@ -173,9 +174,10 @@ Public Class InfoBox
         ' name needs its leading dot.
         Dim sbJs As New Text.StringBuilder
 
-        ' 3.3.4. sanitize html content: quotes and apostrophes
+        ' 3.3.4. sanitize html content: quotes and apostrophes, then backslashes and line breaks for the script literal
         html = Replace(html, """", "&quot;")
         html = Replace(html, "'", "&#39;")
+        html = HttpUtility.JavaScriptStringEncode(html)
 
         ' 3.3.5. output
         sbJs.Append("$(function(){")

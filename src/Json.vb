@@ -15,7 +15,7 @@ Public Class json
       str = reader.ReadToEnd()
     End Using
 
-    str = HttpUtility.UrlDecode(str)
+    If str.StartsWith("data=", True, System.Globalization.CultureInfo.InvariantCulture) Then str = HttpUtility.UrlDecode(str)
 
     If str > "" AndAlso str.StartsWith("data=", True, System.Globalization.CultureInfo.InvariantCulture) Then
       str = str.Substring("data=".Length)

@@ -8,6 +8,7 @@ Public Class Notification
 
         If message Is Nothing OrElse message.Length = 0 Then Exit Sub
 
+        message = HttpUtility.HtmlEncode(message)
         message = Replace(message, "'", "&#39;")
         message = Replace(message, "\", "&#92;")
         message = Replace(message, vbCrLf, "<br>")
@@ -39,7 +40,7 @@ Public Class Notification
             js.Append(crlf & "    var $overlay=$('<div/>').appendTo($('body')).addClass('akoverlay').click(function(){ on_click_function() });")
             js.Append(crlf & "    var $dialog=$('<div/>').appendTo($('body')).addClass('akdialog').click(function(){ on_click_function() })")
             js.Append(crlf & "                           .append($('<div class=""dialog_wrapper""><div class=""dialog_container""><div class=""dialog_box"" /></div></div>'));")
-            js.Append(crlf & "    $('.dialog_box').html(message).addClass( true_false ? 'dialog_info' : 'dialog_error' );")
+            js.Append(crlf & "    $dialog.find('.dialog_box').html(message).addClass( true_false ? 'dialog_info' : 'dialog_error' );")
             js.Append(crlf & "    if (parseInt(hide_after_seconds)>0) window.setTimeout( function(){ on_click_function() }, hide_after_seconds * 1000);")
             js.Append(crlf & "    function akDialogHide() { $overlay.remove(); $dialog.remove(); }")
             js.Append(crlf & "    if (window.innerHeight>top.window.innerHeight) $('.dialog_wrapper').height(top.window.innerHeight);")

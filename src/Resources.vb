@@ -129,7 +129,7 @@ Public Class Resources
         ElseIf TypeOf ctrl Is RadioButton Then
             CType(ctrl, RadioButton).Text = _srt
         ElseIf TypeOf ctrl Is RadioButtonList Then
-            CType(ctrl, RadioButtonList).Text = _srt
+            CType(ctrl, RadioButtonList).ToolTip = _srt
         ElseIf TypeOf ctrl Is Button Then
             CType(ctrl, Button).Text = _srt
             CType(ctrl, Button).ToolTip = _srt

@@ -87,7 +87,7 @@ Public Class SQL2
                 Dim index As Integer = CInt(xNode.SelectSingleNode("index").InnerXml)
                 Dim serverID As String = xNode.SelectSingleNode("id").InnerXml
                 Dim dbType As Integer = CInt(xNode.SelectSingleNode("type").InnerXml)
-                Dim connectionString As String = xNode.SelectSingleNode("connection_string").InnerXml
+                Dim connectionString As String = xNode.SelectSingleNode("connection_string").InnerText
 
                 l.Add(New DB_Connection(index, serverID, CType(dbType, dbTypes), connectionString))
             Next
@@ -131,7 +131,7 @@ Public Class SQL2
             XML.MakeXPath(xmlDoc, xNode2, "index", CStr(dbConnection.Index))
             XML.MakeXPath(xmlDoc, xNode2, "id", dbConnection.ServerID)
             XML.MakeXPath(xmlDoc, xNode2, "type", CStr(CInt(dbConnection.DBType)))
-            XML.MakeXPath(xmlDoc, xNode2, "connection_string", dbConnection.ConnectionString)
+            XML.MakeXPath(xmlDoc, xNode2, "connection_string", "").InnerText = dbConnection.ConnectionString
             xNode.AppendChild(xNode2)
         Next
         xmlDoc.Save(IniConfigFilePath)
@@ -859,6 +859,7 @@ Public Class SQL2
             Next
             For Each v As FieldValue In fieldValues
                 Dim colName As String = v.ColumnName
+                If DT.Columns(colName) Is Nothing Then Continue For
                 Dim colValue As Object = v.Value
                 If TypeOf colValue Is DateTime And DT.Columns(colName).DataType Is GetType(Double) Then colValue = Converts.DateToJulian(CDate(colValue))
                 colValue = Common.NotNullValue(colValue, DT.Columns(colName).DataType)
@@ -1076,6 +1077,7 @@ Public Class SQL2
             Next
             For Each v As FieldValue In fieldValues
                 Dim colName As String = v.ColumnName
+                If DT.Columns(colName) Is Nothing Then Continue For
                 Dim colValue As Object = v.Value
                 If TypeOf colValue Is DateTime And DT.Columns(colName).DataType Is GetType(Double) Then colValue = Converts.DateToJulian(CDate(colValue))
                 colValue = Common.NotNullValue(colValue, DT.Columns(colName).DataType)

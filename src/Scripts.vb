@@ -83,8 +83,9 @@ Public Class Scripts
     Public Shared Function GetInnerHtmlScript(ByVal containerClientID As String, ByVal html As String, ByVal className As String, ByVal jQuery As Boolean, Optional ByVal timeOut As Int32 = 0) As String
         Dim s As New System.Text.StringBuilder()
         ' The markup is placed inside single-quoted JavaScript string literals, so single quotes
-        ' become double quotes to keep the literal closed.
+        ' become double quotes, and backslashes and line breaks are escaped, to keep the literal closed.
         html = Replace(html, "'", """")
+        html = HttpUtility.JavaScriptStringEncode(html)
         If jQuery Then
             s.Append(" $(document).ready(function() {")
             s.AppendFormat(" $('#{0}').addClass('{1}');", containerClientID, className)

@@ -312,7 +312,7 @@ Public Class Structures
             For Each ft As FileTypes In System.Enum.GetValues(GetType(FileTypes))
                 ' All dots are removed and both sides lowercased, so ".JPG" matches jpg. An
                 ' unknown or missing extension leaves FileType as NotSet.
-                If System.Enum.GetName(GetType(FileTypes), ft).ToLower = Replace(_fileExtension, ".", "").ToLower Then
+                If System.Enum.GetName(GetType(FileTypes), ft).ToLower = (Replace(_fileExtension, ".", "") & "").ToLower Then
                     Me.FileType = ft
                 End If
             Next
@@ -341,7 +341,7 @@ Public Class Structures
             ' Enum names are unique, so at most one value matches. Leaving the loop early does not
             ' change the result.
             For Each ft As FileTypes In System.Enum.GetValues(GetType(FileTypes))
-                If System.Enum.GetName(GetType(FileTypes), ft).ToLower = Replace(fileExtension, ".", "").ToLower Then
+                If System.Enum.GetName(GetType(FileTypes), ft).ToLower = (Replace(fileExtension, ".", "") & "").ToLower Then
                     Me.FileType = ft
                     Exit For
                 End If

@@ -219,6 +219,7 @@ Public Class WebSetup
                     Dim appCreate3Options() As Object = New Object() {0, appPoolName, True}
                     objVdir.Invoke("AppCreate3", appCreate3Options)
                     objVdir.Properties("AppIsolated").Item(0) = "2"
+                    objVdir.CommitChanges()
                     WebSetup.Log.WriteLine("AssignVDirToAppPool", "AppPoolAssigned. objVdir.Name=""" & objVdir.Name & """, objVdir.Path=""" & objVdir.Path)
 
                 Else

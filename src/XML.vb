@@ -114,7 +114,7 @@ Public Class XML
     End Class
 
     Public Class XMLResponse
-        Friend Shared xmlDoc As System.Xml.XmlDocument
+        Friend xmlDoc As System.Xml.XmlDocument
 
         Dim _rootNodeName As String
         Dim _subRootNodeName As String

@@ -80,9 +80,9 @@ Public Class jQuery
         Dim reader = New StreamReader(HttpContext.Current.Request.InputStream)
 
         Dim rawJSON As String = reader.ReadToEnd()
-        ' URL-decoding runs on the whole body first, so a literal "+" inside the JSON becomes
-        ' a space.
-        rawJSON = System.Web.HttpUtility.UrlDecode(rawJSON, System.Text.Encoding.UTF8)
+        ' A form post (data=...) is URL-decoded; a raw JSON body is read as it is, so a "+"
+        ' inside it stays.
+        If rawJSON.StartsWith("data=", StringComparison.InvariantCultureIgnoreCase) Then rawJSON = System.Web.HttpUtility.UrlDecode(rawJSON, System.Text.Encoding.UTF8)
 
         'remove if starts with data=
         If Not String.IsNullOrEmpty(rawJSON) AndAlso rawJSON.StartsWith("data=", StringComparison.InvariantCultureIgnoreCase) Then

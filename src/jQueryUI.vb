@@ -18,7 +18,7 @@ Public Class jQueryUI
     script.Append(nl & "        .appendTo('body')")
     script.Append(nl & "        .empty()")
     script.Append(nl & "        .css({'text-align':'center'})")
-    script.AppendFormat(nl & "  .html('{0}')", DialogHTML)
+    script.AppendFormat(nl & "  .html('{0}')", Web.HttpUtility.JavaScriptStringEncode(DialogHTML))
     script.Append(nl & "        .dialog({")
     script.Append(nl & "            autoOpen: true,")
     script.Append(nl & "            modal: true,")
@@ -66,7 +66,7 @@ Public Class jQueryUI
     jScript.Append(nl & "        .appendTo('body')")
     jScript.Append(nl & "        .empty()")
     jScript.Append(nl & "        .css({'text-align':'center'})")
-    jScript.AppendFormat(nl & "  .html('{0}')", DialogHTML)
+    jScript.AppendFormat(nl & "  .html('{0}')", Web.HttpUtility.JavaScriptStringEncode(DialogHTML))
     jScript.Append(nl & "        .dialog({")
     jScript.Append(nl & "            autoOpen: true,")
     jScript.Append(nl & "            modal: true,")
@@ -130,7 +130,7 @@ Public Class jQueryUI
       js = Replace(js, " ", "")
       js = Replace(js, NewLine, "")
     End If
-    js = Replace(js, SearchString, BodyText)
+    js = Replace(js, SearchString, Web.HttpUtility.JavaScriptStringEncode(BodyText))
     Scripts.RegisterBlockHeader(js, "")
   End Sub
 
@@ -144,7 +144,7 @@ Public Class jQueryUI
     script.Append(nl & "        .appendTo('body')")
     script.Append(nl & "        .empty()")
     script.Append(nl & "        .css({'text-align':'center'})")
-    script.AppendFormat(nl & "  .html('{0}')", html)
+    script.AppendFormat(nl & "  .html('{0}')", Web.HttpUtility.JavaScriptStringEncode(html))
     script.Append(nl & "        .dialog({")
     script.Append(nl & "            closeOnEscape: false,")
     script.Append(nl & "            autoOpen: true,")
@@ -287,14 +287,14 @@ Public Class jQueryUI
     Public Shared Sub ShowInfoBox(ByVal html As String, ByVal type As InfoBoxType, ByVal url As String, ByVal timeout As Double, ByVal registerWithScriptManager As Boolean)
       Dim script As New StringBuilder
       Dim nl As String = NewLine
-      Dim args As String() = New String() {html, CStr(CInt(type)), url, CStr(timeout * 1000)}
+      Dim args As String() = New String() {Web.HttpUtility.JavaScriptStringEncode(html), CStr(CInt(type)), url, CStr(timeout * 1000)}
       script.AppendLine()
       script.AppendFormat("$(function(){{showInfobox('{0}', {1}, '{2}', {3})}});", args)
       script.AppendLine()
 
       If registerWithScriptManager Then
         Dim hnd As Web.UI.Page = CType(Web.HttpContext.Current.CurrentHandler, Web.UI.Page)
-        Web.UI.ScriptManager.RegisterStartupScript(hnd, hnd.GetType, "", script.ToString, True)
+        Web.UI.ScriptManager.RegisterStartupScript(hnd, hnd.GetType, Common.NewGUID(8), script.ToString, True)
       Else
         Scripts.RegisterClientScriptBlock(script.ToString, "")
       End If

@@ -29,6 +29,7 @@ Public Class CryptTests
         Dim pair As Crypt.RSAEncryption.KeyPair = Crypt.RSAEncryption.CreateKeyPair()
         Dim encrypted As Crypt.RSAEncryption.EncryptResult = Crypt.RSAEncryption.Encrypt(pair.PublicKey, "hunter")
         Assert.Equal("hunter", Crypt.RSAEncryption.Decrypt(pair.PrivateKey, encrypted.AsString).AsString)
+        Assert.Equal(256, encrypted.AsByte.Length)
 
         Dim table As Web.UI.WebControls.Table = Crypt.RSAEncryption.Example.GetTable()
         Dim cells As New List(Of String)

@@ -10,6 +10,12 @@ Public Class DataTests
         Public Property Gender As Enums.GenderType
     End Class
 
+    Public Class Measure
+        Public Property Size As Long
+        Public Property Score As Integer?
+        Public Property Mood As Enums.GenderType?
+    End Class
+
     Private Shared Function SampleDataSet() As DataSet
         Dim ds As New DataSet("root")
         Dim dt As DataTable = ds.Tables.Add("people")
@@ -60,7 +66,7 @@ Public Class DataTests
         Dim path As String = IO.Path.GetTempFileName()
         File.WriteAllText(path, xml)
         Assert.Equal("two", Data.XmlToDataset(path).Tables("item").Rows(1)("name"))
-        Assert.Equal(0, Data.XmlToDataset(New MemoryStream(Encoding.UTF8.GetBytes("not xml"))).Tables.Count)
+        Assert.ThrowsAny(Of System.Xml.XmlException)(Function() Data.XmlToDataset(New MemoryStream(Encoding.UTF8.GetBytes("not xml"))))
 
         Dim serialized As String = Data.SerializeArrayList(New ArrayList From {"a", "b"}, GetType(String))
         Assert.Equal(New ArrayList From {"a", "b"}, Data.DeSerializeArrayList(serialized, GetType(String)))
@@ -101,6 +107,13 @@ Public Class DataTests
         Assert.True(fromQuery.Active)
         Assert.Equal(Enums.GenderType.Female, fromQuery.Gender)
         Assert.False(Data.QueryStringToObject(Of Person)("Active=0").Active)
+
+        Assert.Equal(5, Data.ListToDataTable(New List(Of Measure) From {New Measure With {.Score = 5}}, "m").Rows(0)("Score"))
+        Dim big As New DataTable()
+        big.Columns.Add("Size", GetType(Long))
+        big.Rows.Add(5000000000L)
+        Assert.Equal(5000000000L, Data.DataRowToGeneric(Of Measure)(big.Rows(0)).Size)
+        Assert.Equal(Enums.GenderType.Female, Data.QueryStringToObject(Of Measure)("Mood=" & CInt(Enums.GenderType.Female)).Mood)
     End Sub
 
     <Fact>

@@ -73,13 +73,14 @@ Public Class DbJobs
                 put("saveMultiCount", count)
                 put("updateMulti", SQL2.UpdateMultiRows(table, New List(Of List(Of SQL2.FieldValue)) From {
                     New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("GUID", "m1"), New SQL2.FieldValue("age", 11)},
-                    New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("GUID", "m2"), New SQL2.FieldValue("age", 12)}}, "GUID", GetType(String), count))
-                put("multiAges", String.Join(",", SQL2.GetArrayList(String.Format("SELECT age FROM {0} WHERE GUID IN ('m1','m2') ORDER BY GUID", table)).ToArray()))
+                    New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("GUID", "m2"), New SQL2.FieldValue("age", 12)},
+                    New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("GUID", "m3"), New SQL2.FieldValue("age", 13), New SQL2.FieldValue("nickname", "x")}}, "GUID", GetType(String), count))
+                put("multiAges", String.Join(",", SQL2.GetArrayList(String.Format("SELECT age FROM {0} WHERE GUID IN ('m1','m2','m3') ORDER BY GUID", table)).ToArray()))
                 SQL2.WriteDbLogs = True
                 SQL2.DbLogsTableName = table & "_log"
                 SQL2.CallerFunction = "J19"
                 put("deleteOne", SQL2.DELETE_FROM_TABLE(table, "m1"))
-                put("deleteList", SQL2.DELETE_FROM_TABLE(table, New ArrayList From {"m2", "o'neil"}))
+                put("deleteList", SQL2.DELETE_FROM_TABLE(table, New ArrayList From {"m2", "m3", "o'neil"}))
                 put("deleteCondition", SQL2.DELETE_FROM_TABLE(table, New Text.StringBuilder("name='Gen2'")))
                 SQL2.WriteDbLogs = False
                 put("left", String.Join(",", SQL2.GetArrayList("SELECT name FROM " & table).ToArray()))

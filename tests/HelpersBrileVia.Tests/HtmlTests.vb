@@ -33,10 +33,12 @@ Public Class HtmlTests
         Dim dt As New DataTable()
         dt.Columns.Add("name")
         dt.Rows.Add("Ann")
+        dt.Rows.Add(DBNull.Value)
         Dim tbl As New Table()
         HTML.Table.DataTable_To_TableControl(tbl, dt)
         Assert.IsType(Of TableHeaderRow)(tbl.Rows(0))
         Assert.Equal("Ann", tbl.Rows(1).Cells(0).Text)
+        Assert.Equal("", tbl.Rows(2).Cells(0).Text)
     End Sub
 
     <Fact>

@@ -47,6 +47,7 @@ Public Class JobPage
                 Scripts.SetInnerHTML(New FakeAjaxManager(), "box3", "three", "cls", False)
                 Scripts.SetInnerHTML("box4", "four", "cls", False, False)
                 Scripts.SetInnerHTML("box5", "five", "cls", False, False)
+                Scripts.SetInnerHTML("box6", "six" & vbLf & "\", "cls", False)
             Case "J25"
                 Styles.RegisterStyleBlock(".a{color:red}")
                 Styles.RegisterStyleBlock(New Text.StringBuilder(".b{color:blue}"), "k")
@@ -59,10 +60,12 @@ Public Class JobPage
                 InfoBox.Init(1, "toastbox", "toastok", "toastbad")
                 InfoBox.ShowInfobox("Saved!", InfoBox.InfoBoxType.Info, 3)
                 InfoBox.ShowInfobox2("#box", "Second toast", InfoBox.InfoBoxType.Info, 3)
+                InfoBox.ShowInfobox("Line one" & vbCrLf & "C:\dir", InfoBox.InfoBoxType.Info, 3)
             Case "J28"
                 SiteForm.Controls.Add(New ScriptManager())
                 Notification.DialogBox.InitDialogBox()
                 Notification.DialogBox.ShowDialogBox("Dialog message", True)
+                Notification.DialogBox.ShowDialogBox("<b>1 < 2</b></script>", False)
                 Notification.LoadingBox.InitLoadingBox()
                 Notification.LoadingBox.ShowLoadingBox("Loading message")
             Case "J31"
@@ -86,6 +89,9 @@ Public Class JobPage
                 Dim button As New Button() With {.ID = "delete"}, leave As New Button() With {.ID = "leave"}
                 Container.Controls.Add(button)
                 Container.Controls.Add(leave)
+                Dim late As New Button() With {.ID = "late"}
+                Container.Controls.Add(late)
+                jQueryUI.RegisterDialogConfirm(late, "It's" & vbLf & "late", "Go", "Stay", False, "", "", False)
                 jQueryUI.RegisterDialogConfirm(button, "Really delete?", "Yes", "No", True, "", "", True)
                 jQueryUI.RegisterDialogConfirm(leave, "Leave now?", "Go", "Stay", False, "", "/next.aspx", False)
                 jQueryUI.RegisterDialogConfirmPostBack2("b2", "b2$unique", "Post back?", "Ok", "Cancel")
@@ -96,6 +102,7 @@ Public Class JobPage
                 jQueryUI.InfoBox.Init("OK", "#eef", "#efe", "#fee")
                 jQueryUI.InfoBox.ShowInfoBox("Toast in head", jQueryUI.InfoBox.InfoBoxType.OK, "", 2, False)
                 jQueryUI.InfoBox.ShowInfoBox("Toast by manager", jQueryUI.InfoBox.InfoBoxType.Error, "", 2, True)
+                jQueryUI.InfoBox.ShowInfoBox("It's done", jQueryUI.InfoBox.InfoBoxType.OK, "", 2, True)
             Case "J29"
                 Modal.ModalCSS("/img/close.png")
                 Dim input As New TextBox() With {.ID = "amount"}
@@ -132,7 +139,7 @@ Public Class JobPage
                 list.Items.Add(New ListItem("One", "1"))
                 list.Items.Add(New ListItem("Two", "2"))
                 Dim radios As New RadioButtonList() With {.ID = "radios"}
-                radios.Items.Add(New ListItem("A", "a"))
+                radios.Items.Add(New ListItem("A", "a") With {.Selected = True})
                 radios.Items.Add(New ListItem("B", "b"))
                 Dim other As New DropDownList() With {.ID = "other"}
                 other.Items.Add(New ListItem("X", "x"))
@@ -205,7 +212,10 @@ Public Class JobPage
                 Global.HelpersBrileVia.Resources.GetControlString(rm, "lbl", "Long", False, CType(label, Control))
                 Dim missing As New Label() With {.ID = "Nothing"}
                 Global.HelpersBrileVia.Resources.GetControlString(rm, "lbl", "", False, CType(missing, Control))
-                HTTP.ResponseString(String.Join("|", label.Text, missing.Text,
+                Dim radios As New RadioButtonList() With {.ID = "Greeting"}
+                radios.Items.Add("a")
+                Global.HelpersBrileVia.Resources.GetControlString(rm, "lbl", "Long", False, CType(radios, Control))
+                HTTP.ResponseString(String.Join("|", label.Text, missing.Text, radios.ToolTip,
                     Global.HelpersBrileVia.Resources.GetGeneralString(rm, Global.HelpersBrileVia.Resources.GeneralStrings.AddNew, "user", False),
                     Global.HelpersBrileVia.Resources.GetString(rm, "_general", "", 999, False)))
             Case "J40"

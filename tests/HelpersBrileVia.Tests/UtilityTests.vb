@@ -118,8 +118,11 @@ Public Class UtilityTests
         Assert.Equal("04.03.2021", Common.FormatDate(d, Enums.Language.deu, False))
         Assert.Equal("04.03.2021&nbsp;05:06", Formatting.FormatDate(d, LanguageCodes.German, True, True, False, True))
         Assert.Equal("---", Formatting.FormatDate(#12/31/1899#, LanguageCodes.German, True, True, True, False))
+        Assert.Equal("2021-03-04 오전 5:06:07", Formatting.FormatDate(d, CType(1042, LanguageCodes), True, True, True, False))
+        Assert.Equal("2021. 03. 04.", Common.FormatDate(d, Enums.Language.hun, False))
         Assert.Equal(1.23, Formatting.RoundDouble(1.2345))
-        Assert.Equal("{12345678-1234-1234-1234-123456789012}", Formatting.GuidToRegitryGuid("12345678123412341234123456789012", False))
+        Assert.Equal("{12345678-1234-1234-1234-123456789012}", Formatting.GuidToRegitryGuid("12345678123412341234123456789012", True))
+        Assert.StartsWith("12345678-1234-", Formatting.GuidToRegitryGuid("12345678123412341234123456789012", False))
         Assert.Equal("short", Formatting.GuidToRegitryGuid("short", True))
 
         Assert.Equal("2021-03-04 05:06:07", Common.MySqlDate(d))
@@ -225,6 +228,7 @@ Public Class UtilityTests
         Assert.Equal(32, upload.GUID.Length)
         Assert.Equal("photo.JPG", upload.FileName)
         Assert.Equal(Structures.UploadFile.FileTypes.jpg, upload.FileType)
+        Assert.Equal(Structures.UploadFile.FileTypes.NotSet, New Structures.UploadFile("", "README", "").FileType)
 
         Assert.Equal(Structures.UploadFile.FileTypes.pdf, Imaging.GetFileType("x.PDF"))
         Assert.True(Imaging.FileIsImage("png"))
@@ -242,8 +246,15 @@ Public Class UtilityTests
         Using resized As Bitmap = Imaging.ResizeImage(ms, 50, 50)
             Assert.True(resized.Width <= 50 AndAlso resized.Height <= 50)
         End Using
+        ms.Position = 0
+        Using resized As Bitmap = Imaging.ResizeImage(ms, 160, 40)
+            Assert.Equal(New Size(80, 40), resized.Size)
+        End Using
         Using resized As Image = Image.FromStream(New IO.MemoryStream(Imaging.ResizeImageBytes(ms.ToArray(), 100, 100)))
             Assert.Equal(100, Math.Max(resized.Width, resized.Height))
+        End Using
+        Using resized As Image = Image.FromStream(New IO.MemoryStream(Imaging.ResizeImageBytes(ms.ToArray(), 160, 40)))
+            Assert.Equal(New Size(80, 40), resized.Size)
         End Using
     End Sub
 End Class

@@ -21,6 +21,7 @@ Public Class WebTests
         Assert.Contains("box2", html)
         Assert.Contains("box4", html)
         Assert.Contains("box5", html)
+        Assert.Contains("getElementById('box6').innerHTML = 'six\n\\';", html)
         Assert.Matches("<!--ajax:.*box3.*-->", html)
     End Sub
 
@@ -44,6 +45,8 @@ Public Class WebTests
         Assert.Contains("addClass('infobox2').addClass(type==0?'toastok':'toastbad')", head)
         Assert.Contains("showInfobox2('form', 'Saved!', 0, 3000);", html)
         Assert.Contains("showInfobox2('#box', 'Second toast', 0, 3000);", html)
+        Assert.Contains("showInfobox2('form', 'Line one\r\nC:\\dir', 0, 3000);", html)
+        Assert.Contains("if (!container.length) container = $('form');", head)
     End Sub
 
     <Fact>
@@ -53,6 +56,8 @@ Public Class WebTests
         Assert.Contains("Really delete?", head)
         Assert.Contains("__doPostBack(""cph$delete""", head.Replace("'", """"))
         Assert.Contains("window.location.replace('/next.aspx');", head)
+        Assert.Contains(".html('It\u0027s\nlate')", head)
+        Assert.Contains("showInfobox('It\u0027s done', 1, '', 2000)", html)
         For Each text As String In {"Post back?", "Alert body", "Locked page", "Panel title", "Old panel title", "Toast in head", "Toast by manager"}
             Assert.Contains(text, html)
         Next
@@ -68,6 +73,8 @@ Public Class WebTests
         Assert.Contains("function akLoadingShow(", head)
         Assert.DoesNotContain("hide_after_seconds", head)
         Assert.Contains("Dialog message", html)
+        Assert.Contains("akDialogShow('&lt;b&gt;1 &lt; 2&lt;/b&gt;&lt;/script&gt;', false, 0);", html)
+        Assert.Contains(".find("".dialog_box"").html(", head)
         Assert.Contains("Loading message", html)
     End Sub
 
@@ -77,6 +84,7 @@ Public Class WebTests
         Assert.Contains("""Name"":""Ann""", reply.Body)
         Assert.Contains("2001/03/04", _web.Fetch("job.aspx?job=J31dt").Body)
         Assert.Equal("name=Bob", _web.Fetch("job.aspx?job=J31post", "data={""name"":""Bob""}").Body)
+        Assert.Equal("name=B+b 100%", _web.Fetch("job.aspx?job=J31post", "{""name"":""B+b 100%""}").Body)
         Assert.StartsWith("done(", _web.Fetch("job.aspx?job=J31p&cb=done").Body)
         Dim badCallback As WebHost.Reply = _web.Fetch("job.aspx?job=J31p&cb=alert(1)")
         Assert.Equal(500, badCallback.Status)
@@ -116,7 +124,7 @@ Public Class WebTests
         ' ResponseString writes ahead of the page, which still renders after it.
         Dim body As String = _web.Fetch("job.aspx?job=J38").Body
         Dim parts As String() = body.Substring(0, body.IndexOf("<!DOCTYPE")).Split("|"c)
-        Assert.Equal({"Hello from the resources", "(!*)lbl_Nothing", "Add user", "(!*)_general_999"}, parts)
+        Assert.Equal({"Hello from the resources", "(!*)lbl_Nothing", "Hello from the resources", "Add user", "(!*)_general_999"}, parts)
     End Sub
 
     <Fact>
@@ -148,6 +156,7 @@ Public Class WebTests
         Assert.Contains("timeout: 10*1000", lines(1))
         Assert.Equal("console.log('Public Shared Function jQueryAjax() > empty request uri!');", lines(2))
         Assert.Equal("posted=Zoe", lines(3))
+        Assert.EndsWith("posted=Z+e", _web.Fetch("job.aspx?job=J30", "{""name"":""Z+e""}").Body)
     End Sub
 
     <Fact>
@@ -191,6 +200,7 @@ Public Class WebTests
         Assert.Contains("<option selected=""selected"" value=""2"">Two</option>", html)
         Assert.Contains("<option selected=""selected"" value=""y"">Y</option>", html)
         Assert.Matches("id=""radios_1""[^>]*value=""b""[^>]*checked=""checked""|value=""b""[^>]*checked=""checked""", html)
+        Assert.DoesNotMatch("value=""a""[^>]*checked=""checked""", html)
         Assert.Matches("<input[^>]*class=""btn""", html)
         Assert.Matches("<input[^>]*type=""password""[^>]*maxlength=""10""|<input[^>]*maxlength=""10""[^>]*type=""password""", html)
         Assert.Contains("<p id=""validator"">name|<img src=""../../images/ico16_false.png""", html)
