@@ -229,6 +229,7 @@ Public Class UtilityTests
         Assert.Equal("photo.JPG", upload.FileName)
         Assert.Equal(Structures.UploadFile.FileTypes.jpg, upload.FileType)
         Assert.Equal(Structures.UploadFile.FileTypes.NotSet, New Structures.UploadFile("", "README", "").FileType)
+        Assert.Equal(Structures.UploadFile.FileTypes.NotSet, New Structures.UploadFile("", "README", Nothing, New Byte() {1}, Nothing).FileType)
 
         Assert.Equal(Structures.UploadFile.FileTypes.pdf, Imaging.GetFileType("x.PDF"))
         Assert.True(Imaging.FileIsImage("png"))
