@@ -3,15 +3,14 @@ Partial Public Class Converts
     Public Class [Date]
 
         Public Shared Function StringToDate(str As String) As Date
-            ' The Date constructor takes year first, so day holds the year and year holds the day.
-            ' The default is therefore 1899-12-31 00:00.
-            Dim day As Integer = 1899
+            ' The default is 1899-12-31 00:00.
+            Dim year As Integer = 1899
             Dim month As Integer = 12
-            Dim year As Integer = 31
+            Dim day As Integer = 31
             Dim hour As Integer = 0
             Dim min As Integer = 0
             Dim sec As Integer = 0
-            Dim dt As Date = New Date(day, month, year, hour, min, sec)
+            Dim dt As Date = New Date(year, month, day, hour, min, sec)
 
             ' Any parse failure, including a Nothing str or a missing part, returns the default
             ' date.
@@ -25,13 +24,13 @@ Partial Public Class Converts
                 ' A four-digit first part is read as year-month-day; otherwise the parts are read
                 ' as day-month-year.
                 If split_Date(0).Length = 4 Then
-                    day = split_Date(0)
-                    month = split_Date(1)
-                    year = split_Date(2)
-                Else
-                    day = split_Date(2)
-                    month = split_Date(1)
                     year = split_Date(0)
+                    month = split_Date(1)
+                    day = split_Date(2)
+                Else
+                    year = split_Date(2)
+                    month = split_Date(1)
+                    day = split_Date(0)
                 End If
 
                 If split_DateTime.Length > 1 Then
@@ -47,7 +46,7 @@ Partial Public Class Converts
                     sec = split_Time(2)
 
                 End If
-                dt = New Date(day, month, year, hour, min, sec)
+                dt = New Date(year, month, day, hour, min, sec)
             Catch ex As Exception
 
             End Try
