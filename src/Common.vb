@@ -638,59 +638,59 @@ Public Class Common
 
 #Region "Format name functions"
     Public Shared Function GetSalutation(ByVal language As String, ByVal gender As Enums.GenderType) As String
-        Dim malteSalute As String = "Mr."
-        Dim femalteSalute As String = "Mrs."
-        Dim malteFemalteSalute As String = "Mr./Mrs."
+        Dim maleSalute As String = "Mr."
+        Dim femaleSalute As String = "Mrs."
+        Dim maleFemaleSalute As String = "Mr./Mrs."
 
         ' The language is a lowercase three-letter code. Unknown codes fall back to English.
         Select Case language.ToLower
             Case "deu"
-                malteSalute = "Herr"
-                femalteSalute = "Frau"
-                malteFemalteSalute = "Herr/Frau"
+                maleSalute = "Herr"
+                femaleSalute = "Frau"
+                maleFemaleSalute = "Herr/Frau"
             Case "fra"
-                malteSalute = "M."
-                femalteSalute = "Mme."
-                malteFemalteSalute = "M./Mme."
+                maleSalute = "M."
+                femaleSalute = "Mme."
+                maleFemaleSalute = "M./Mme."
         End Select
 
         Dim salute As String = ""
         ' Gender values outside the three handled here yield "".
         Select Case gender
             Case Is = Enums.GenderType.Male
-                salute = malteSalute
+                salute = maleSalute
             Case Is = Enums.GenderType.Female
-                salute = femalteSalute
+                salute = femaleSalute
             Case Is = Enums.GenderType.NotSet
-                salute = malteFemalteSalute
+                salute = maleFemaleSalute
         End Select
 
         Return salute
     End Function
     Public Shared Function GetSalutation(ByVal lang As Enums.Language, ByVal gender As Enums.GenderType) As String
-        Dim malteFemalteSalute As String = "Mr/Mrs"
-        Dim malteSalute As String = "Mr."
-        Dim femalteSalute As String = "Mrs."
+        Dim maleFemaleSalute As String = "Mr/Mrs"
+        Dim maleSalute As String = "Mr."
+        Dim femaleSalute As String = "Mrs."
 
         Select Case lang
             Case Is = Enums.Language.deu
-                malteFemalteSalute = "Herr/Frau"
-                malteSalute = "Herr"
-                femalteSalute = "Frau"
+                maleFemaleSalute = "Herr/Frau"
+                maleSalute = "Herr"
+                femaleSalute = "Frau"
 
             Case Is = Enums.Language.fra
-                malteFemalteSalute = "M/Mme"
-                malteSalute = "M."
-                femalteSalute = "Mme."
+                maleFemaleSalute = "M/Mme"
+                maleSalute = "M."
+                femaleSalute = "Mme."
         End Select
         Dim salute As String = ""
         Select Case gender
             Case Is = Enums.GenderType.NotSet
-                salute = malteFemalteSalute
+                salute = maleFemaleSalute
             Case Is = Enums.GenderType.Male
-                salute = malteSalute
+                salute = maleSalute
             Case Is = Enums.GenderType.Female
-                salute = femalteSalute
+                salute = femaleSalute
         End Select
         Return salute
     End Function

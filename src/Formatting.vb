@@ -17,9 +17,9 @@ Public Class Formatting
 
                 ' The culture's short date and long time, the two halves of its general pattern.
                 Dim datePart As String = inDate.ToString("d", culture)
-                Dim dateTimePart As String = inDate.ToString("T", culture)
+                Dim timePart As String = inDate.ToString("T", culture)
 
-                Dim arrHourParts As String() = Split(dateTimePart, ":")
+                Dim arrHourParts As String() = Split(timePart, ":")
 
                 outFormatedDate = datePart
 

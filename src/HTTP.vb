@@ -125,7 +125,7 @@ Public Class HTTP
     End Sub
 
     Public Shared Sub ResponseBYTE(buff() As Byte, fileName As String, contentType As ResponseType, encoding As Encoding, appendBOM As Boolean, displayOnBrowser As Boolean)
-        Dim buff2() As Byte = Nothing
+        Dim outBuff() As Byte = Nothing
         Dim delim As String = "1234"
 
         If encoding Is Nothing Then encoding = System.Text.Encoding.UTF8
@@ -136,14 +136,14 @@ Public Class HTTP
             Dim BOM() As Byte
             BOM = {Convert.ToByte(Chr(239)), Convert.ToByte(Chr(187)), Convert.ToByte(Chr(191))}
             If buff(0) = BOM(0) AndAlso buff(1) = BOM(1) AndAlso buff(2) = BOM(2) Then
-                buff2 = buff
+                outBuff = buff
             Else
-                Array.Resize(buff2, BOM.Length + buff.Length)
-                Array.Copy(BOM, 0, buff2, 0, BOM.Length)
-                Array.Copy(buff, 0, buff2, BOM.Length, buff.Length)
+                Array.Resize(outBuff, BOM.Length + buff.Length)
+                Array.Copy(BOM, 0, outBuff, 0, BOM.Length)
+                Array.Copy(buff, 0, outBuff, BOM.Length, buff.Length)
             End If
         Else
-            buff2 = buff
+            outBuff = buff
         End If
 
         Dim cntType As String
@@ -180,9 +180,9 @@ Public Class HTTP
             End If
             ' With a Nothing or empty buffer, the headers are sent with no body and no
             ' content-length.
-            If buff2 IsNot Nothing AndAlso buff2.Length > 0 Then
-                .AppendHeader("content-length", buff2.Length.ToString)
-                .BinaryWrite(buff2)
+            If outBuff IsNot Nothing AndAlso outBuff.Length > 0 Then
+                .AppendHeader("content-length", outBuff.Length.ToString)
+                .BinaryWrite(outBuff)
             End If
 
             .Flush()

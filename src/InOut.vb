@@ -227,10 +227,10 @@ Public Class InOut
         Dim str As String = ""
 
         Try
-            Using sr2 As New StreamReader(inFilePath, Text.Encoding.UTF8)
-                str = sr2.ReadToEnd()
-                sr2.Close()
-                sr2.Dispose()
+            Using sr As New StreamReader(inFilePath, Text.Encoding.UTF8)
+                str = sr.ReadToEnd()
+                sr.Close()
+                sr.Dispose()
             End Using
 
         Catch ex As Exception
@@ -273,10 +273,10 @@ Public Class InOut
 
         Try
             ' GetEncoding runs inside the Try, so a missing file also ends up in ex.
-            Using sr2 As New StreamReader(filePath, GetEncoding(filePath))
-                str = sr2.ReadToEnd()
-                sr2.Close()
-                sr2.Dispose()
+            Using sr As New StreamReader(filePath, GetEncoding(filePath))
+                str = sr.ReadToEnd()
+                sr.Close()
+                sr.Dispose()
             End Using
 
         Catch exception As Exception

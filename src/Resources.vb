@@ -105,50 +105,50 @@ Public Class Resources
             End If
         End If
 
-        Dim _srt As String = rm.GetString(prefix & ctrl.ID & suffix)
+        Dim _str As String = rm.GetString(prefix & ctrl.ID & suffix)
         ' GetString returns Nothing for a missing key, and Nothing equals "" in VB. Missing and
         ' empty values both fall back.
-        If _srt = "" And suffix > "" Then
-            _srt = rm.GetString(prefix & ctrl.ID)
+        If _str = "" And suffix > "" Then
+            _str = rm.GetString(prefix & ctrl.ID)
         End If
-        If _srt = "" Then
-            _srt = String.Format("(!*){0}{1}", prefix, ctrl.ID)
+        If _str = "" Then
+            _str = String.Format("(!*){0}{1}", prefix, ctrl.ID)
         End If
         If noWrap Then
-            SetNoWrap(_srt)
+            SetNoWrap(_str)
         End If
 
         ' ImageButton derives from Image, so it must be tested before Image. Controls of unlisted
         ' types keep their text.
         If TypeOf ctrl Is Label Then
-            CType(ctrl, Label).Text = _srt
+            CType(ctrl, Label).Text = _str
         ElseIf TypeOf ctrl Is Literal Then
-            CType(ctrl, Literal).Text = _srt
+            CType(ctrl, Literal).Text = _str
         ElseIf TypeOf ctrl Is CheckBox Then
-            CType(ctrl, CheckBox).Text = _srt
+            CType(ctrl, CheckBox).Text = _str
         ElseIf TypeOf ctrl Is RadioButton Then
-            CType(ctrl, RadioButton).Text = _srt
+            CType(ctrl, RadioButton).Text = _str
         ElseIf TypeOf ctrl Is RadioButtonList Then
-            CType(ctrl, RadioButtonList).ToolTip = _srt
+            CType(ctrl, RadioButtonList).ToolTip = _str
         ElseIf TypeOf ctrl Is Button Then
-            CType(ctrl, Button).Text = _srt
-            CType(ctrl, Button).ToolTip = _srt
+            CType(ctrl, Button).Text = _str
+            CType(ctrl, Button).ToolTip = _str
         ElseIf TypeOf ctrl Is ImageButton Then
-            CType(ctrl, ImageButton).AlternateText = _srt
-            CType(ctrl, ImageButton).ToolTip = _srt
+            CType(ctrl, ImageButton).AlternateText = _str
+            CType(ctrl, ImageButton).ToolTip = _str
         ElseIf TypeOf ctrl Is Image Then
-            CType(ctrl, Image).AlternateText = _srt
-            CType(ctrl, Image).ToolTip = _srt
+            CType(ctrl, Image).AlternateText = _str
+            CType(ctrl, Image).ToolTip = _str
         ElseIf TypeOf ctrl Is HyperLink Then
-            CType(ctrl, HyperLink).Text = _srt
+            CType(ctrl, HyperLink).Text = _str
         ElseIf TypeOf ctrl Is LinkButton Then
-            CType(ctrl, LinkButton).Text = _srt
+            CType(ctrl, LinkButton).Text = _str
         ElseIf TypeOf ctrl Is HtmlControls.HtmlButton Then
-            CType(ctrl, HtmlControls.HtmlButton).InnerHtml = _srt
+            CType(ctrl, HtmlControls.HtmlButton).InnerHtml = _str
         ElseIf TypeOf ctrl Is HtmlControls.HtmlGenericControl Then
-            CType(ctrl, HtmlControls.HtmlGenericControl).InnerHtml = _srt
+            CType(ctrl, HtmlControls.HtmlGenericControl).InnerHtml = _str
         ElseIf TypeOf ctrl Is HtmlControls.HtmlTableCell Then
-            CType(ctrl, HtmlControls.HtmlTableCell).InnerHtml = _srt
+            CType(ctrl, HtmlControls.HtmlTableCell).InnerHtml = _str
         End If
     End Sub
 

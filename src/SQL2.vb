@@ -47,23 +47,23 @@ Public Class SQL2
         Dim arrListCompile As New ArrayList
 
         'PER AVERE TUTTI I PARAMETRI SENZA SPAZI COME DA CONNECTION-STRING NATIVA
-        Dim arrListC As New List(Of ConnectionString_MYSQL_Element)
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "provider", .value = "MySQL"})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Host", .value = host})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Port", .value = CStr(port)})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Database", .value = database})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "User", .value = user})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Pwd", .value = pwd})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Connect Timeout", .value = CStr(connectTimeout)})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Pooling", .value = pooling.ToString.ToLower})
-        arrListC.Add(New ConnectionString_MYSQL_Element() With {.name = "Unicode", .value = unicode.ToString.ToLower})
+        Dim elements As New List(Of ConnectionString_MYSQL_Element)
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "provider", .value = "MySQL"})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Host", .value = host})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Port", .value = CStr(port)})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Database", .value = database})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "User", .value = user})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Pwd", .value = pwd})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Connect Timeout", .value = CStr(connectTimeout)})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Pooling", .value = pooling.ToString.ToLower})
+        elements.Add(New ConnectionString_MYSQL_Element() With {.name = "Unicode", .value = unicode.ToString.ToLower})
 
-        Dim arrList2 As New ArrayList
-        For Each c As ConnectionString_MYSQL_Element In arrListC
-            arrList2.Add(String.Format("{0}={1}", c.name, c.value))
+        Dim pairs As New ArrayList
+        For Each c As ConnectionString_MYSQL_Element In elements
+            pairs.Add(String.Format("{0}={1}", c.name, c.value))
         Next
 
-        Return String.Join("; ", arrList2.ToArray)
+        Return String.Join("; ", pairs.ToArray)
     End Function
 
     Public Shared Function BuildConnectionString_SQLITE(dataSource As String) As String
@@ -108,14 +108,14 @@ Public Class SQL2
             'IL PROGRAMMA NON E' CRASHATO... NON RICORDO IL MOTIVO PER CUI MI SONO INVENTATO
             'QUESTA STRANA PROCEDURA DI SALVATAGGIO DELLE CONNESSIONI NEL PASSATO
             File.Delete(IniConfigFilePath)
-            Dim xtw1 As New XmlTextWriter(IniConfigFilePath, Encoding.UTF8)
-            xtw1.Formatting = System.Xml.Formatting.Indented
-            xtw1.Indentation = 2
-            xtw1.WriteStartDocument(True)
-            xtw1.WriteStartElement(rootNodeName)
-            xtw1.WriteEndElement()
-            xtw1.WriteEndDocument()
-            xtw1.Close()
+            Dim xtw As New XmlTextWriter(IniConfigFilePath, Encoding.UTF8)
+            xtw.Formatting = System.Xml.Formatting.Indented
+            xtw.Indentation = 2
+            xtw.WriteStartDocument(True)
+            xtw.WriteStartElement(rootNodeName)
+            xtw.WriteEndElement()
+            xtw.WriteEndDocument()
+            xtw.Close()
 
             xmlDoc.Load(IniConfigFilePath)
             'BRILEVIA v.2020-07-29 - fine
@@ -127,12 +127,12 @@ Public Class SQL2
         Dim xNode As XmlNode = xmlDoc.SelectSingleNode(xNodePath)
         xNode.RemoveAll()
         For Each dbConnection As DB_Connection In dbConnections
-            Dim xNode2 As XmlNode = xmlDoc.CreateElement("db_connection")
-            XML.MakeXPath(xmlDoc, xNode2, "index", CStr(dbConnection.Index))
-            XML.MakeXPath(xmlDoc, xNode2, "id", dbConnection.ServerID)
-            XML.MakeXPath(xmlDoc, xNode2, "type", CStr(CInt(dbConnection.DBType)))
-            XML.MakeXPath(xmlDoc, xNode2, "connection_string", "").InnerText = dbConnection.ConnectionString
-            xNode.AppendChild(xNode2)
+            Dim connectionNode As XmlNode = xmlDoc.CreateElement("db_connection")
+            XML.MakeXPath(xmlDoc, connectionNode, "index", CStr(dbConnection.Index))
+            XML.MakeXPath(xmlDoc, connectionNode, "id", dbConnection.ServerID)
+            XML.MakeXPath(xmlDoc, connectionNode, "type", CStr(CInt(dbConnection.DBType)))
+            XML.MakeXPath(xmlDoc, connectionNode, "connection_string", "").InnerText = dbConnection.ConnectionString
+            xNode.AppendChild(connectionNode)
         Next
         xmlDoc.Save(IniConfigFilePath)
 
@@ -800,9 +800,9 @@ Public Class SQL2
         'gestione new method
 
         Dim props As System.ComponentModel.PropertyDescriptorCollection = ComponentModel.TypeDescriptor.GetProperties(GetType(T))
-        For Each property1 As ComponentModel.PropertyDescriptor In props
-            If columnNames.Contains(property1.Name) Then
-                fieldValues.Add(New FieldValue(property1.Name, property1.GetValue(obj)))
+        For Each [property] As ComponentModel.PropertyDescriptor In props
+            If columnNames.Contains([property].Name) Then
+                fieldValues.Add(New FieldValue([property].Name, [property].GetValue(obj)))
             End If
         Next
 
@@ -1508,21 +1508,21 @@ Public Class SQL2
                     Dim DBC As UniConnection = SQL2.GetDbConnection(True)
                     If DBC IsNot Nothing Then
                         Dim sv As String = DBC.ServerVersion
-                        Dim sv1 As String() = Split(sv, "-")
+                        Dim versionParts As String() = Split(sv, "-")
 
-                        Dim sv2 As String() = Split(sv1(0), ".")
-                        If IsNumeric(sv2(0)) Then pMySqlServerVersion.MajorVersion = CInt(sv2(0))
-                        If sv2.Length > 1 AndAlso IsNumeric(sv2(1)) Then pMySqlServerVersion.MinorVersion = CInt(sv2(1))
-                        If sv2.Length > 2 AndAlso IsNumeric(sv2(2)) Then pMySqlServerVersion.PatchVersion = CInt(sv2(2))
+                        Dim versionNumbers As String() = Split(versionParts(0), ".")
+                        If IsNumeric(versionNumbers(0)) Then pMySqlServerVersion.MajorVersion = CInt(versionNumbers(0))
+                        If versionNumbers.Length > 1 AndAlso IsNumeric(versionNumbers(1)) Then pMySqlServerVersion.MinorVersion = CInt(versionNumbers(1))
+                        If versionNumbers.Length > 2 AndAlso IsNumeric(versionNumbers(2)) Then pMySqlServerVersion.PatchVersion = CInt(versionNumbers(2))
 
-                        If sv1.Length > 2 Then
-                            If sv1(2) > "" AndAlso sv1(2).ToLower = "mariadb" Then
+                        If versionParts.Length > 2 Then
+                            If versionParts(2) > "" AndAlso versionParts(2).ToLower = "mariadb" Then
                                 pMySqlServerVersion.IsMariaDB = True
 
-                                Dim sv3 As String() = Split(sv1(1), ".")
-                                If IsNumeric(sv3(0)) Then pMySqlServerVersion.MariaDbMajorVersion = CInt(sv3(0))
-                                If sv3.Length > 1 AndAlso IsNumeric(sv3(1)) Then pMySqlServerVersion.MariaDbMinorVersion = CInt(sv3(1))
-                                If sv3.Length > 2 AndAlso IsNumeric(sv3(2)) Then pMySqlServerVersion.MariaDbPatchVersion = CInt(sv3(2))
+                                Dim mariaDbVersionNumbers As String() = Split(versionParts(1), ".")
+                                If IsNumeric(mariaDbVersionNumbers(0)) Then pMySqlServerVersion.MariaDbMajorVersion = CInt(mariaDbVersionNumbers(0))
+                                If mariaDbVersionNumbers.Length > 1 AndAlso IsNumeric(mariaDbVersionNumbers(1)) Then pMySqlServerVersion.MariaDbMinorVersion = CInt(mariaDbVersionNumbers(1))
+                                If mariaDbVersionNumbers.Length > 2 AndAlso IsNumeric(mariaDbVersionNumbers(2)) Then pMySqlServerVersion.MariaDbPatchVersion = CInt(mariaDbVersionNumbers(2))
                             End If
                         End If
 

@@ -153,11 +153,11 @@ Public Class XML
             rootNode.AppendChild(subRootNode)
 
             For Each node As Node In _nodes
-                Dim newNote As System.Xml.XmlNode = xmlDoc.CreateElement(node.NodeName)
+                Dim newNode As System.Xml.XmlNode = xmlDoc.CreateElement(node.NodeName)
                 ' InnerXml is parsed as markup, so plain text containing < or & must be escaped by
                 ' the caller. Malformed content throws XmlException.
-                newNote.InnerXml = node.InnerXml
-                subRootNode.AppendChild(newNote)
+                newNode.InnerXml = node.InnerXml
+                subRootNode.AppendChild(newNode)
             Next
         End Sub
 
