@@ -498,7 +498,6 @@ Public Class Common
         Dim outDate As Date = #12/31/1899#
         Try
             inString = inString.Trim
-            Dim stringArr() As String = Split(inString, " ")
             If inString.IndexOf(" ") > 0 Then
                 inString = inString.Substring(0, inString.IndexOf(" "))
             End If

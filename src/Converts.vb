@@ -79,9 +79,8 @@ Public Class Converts
         If inJulian = 0 Then
             Return #12/31/1899#
         End If
-        Dim InJul As Double = inJulian
         ' Julian days start at noon, so adding 0.5 moves the day boundary to midnight.
-        Dim Z As Double = Math.Floor(InJul + 0.5)
+        Dim Z As Double = Math.Floor(inJulian + 0.5)
         Dim L As Double = Z + 68569
         Dim N As Double = Math.Floor(4 * L / 146097)
         Dim L2 As Double = L - Math.Floor((146097 * N + 3) / 4)

@@ -199,7 +199,6 @@ Partial Public Class Data
                     prop.SetValue(item, value, Nothing)
                 End If
             Catch ex As Exception
-                Dim m As String = ex.Message
             End Try
         Next
         Return item

@@ -126,7 +126,6 @@ Public Class HTTP
 
     Public Shared Sub ResponseBYTE(buff() As Byte, fileName As String, contentType As ResponseType, encoding As Encoding, appendBOM As Boolean, displayOnBrowser As Boolean)
         Dim outBuff() As Byte = Nothing
-        Dim delim As String = "1234"
 
         If encoding Is Nothing Then encoding = System.Text.Encoding.UTF8
 
@@ -134,7 +133,7 @@ Public Class HTTP
         ' is passed, and never twice. A Nothing or empty buffer gets no mark.
         If appendBOM And (buff IsNot Nothing AndAlso buff.Length > 0) Then
             Dim BOM() As Byte
-            BOM = {Convert.ToByte(Chr(239)), Convert.ToByte(Chr(187)), Convert.ToByte(Chr(191))}
+            BOM = {239, 187, 191}
             If buff(0) = BOM(0) AndAlso buff(1) = BOM(1) AndAlso buff(2) = BOM(2) Then
                 outBuff = buff
             Else
@@ -400,7 +399,6 @@ Public Class HTTP
 
     Public Shared Function DownloadFromURL(RequestUriString As String, SavePath As String) As Boolean
         Dim result As Boolean
-        Dim str As String = ""
 
         Dim req = System.Net.WebRequest.Create(RequestUriString)
         Dim resp As System.Net.WebResponse = req.GetResponse()
@@ -450,7 +448,6 @@ Public Class HTTP
 
     Public Shared Function SaveHTML(URL As String, SavePath As String) As Boolean
         Dim result As Boolean
-        Dim str As String = ""
         Dim req As Net.HttpWebRequest = CType(Net.WebRequest.Create(URL), Net.HttpWebRequest)
         req.Method = "GET"
 

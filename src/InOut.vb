@@ -47,9 +47,6 @@ Public Class InOut
                                     Text As String, _
                                     ByRef ex As Exception)
 
-        ' errore
-        Dim err As String = ""
-
         ' crea il file qualora non esistesse
         Dim fl As New System.IO.FileInfo(Path)
         ' A failure to create the file is recorded, but writing is still attempted afterwards.
@@ -102,7 +99,7 @@ Public Class InOut
         Dim arr() As Byte
         ' The new stream starts at position 0, ready to read.
         arr = enc.GetBytes(inStr)
-        Return DirectCast(New MemoryStream(arr), Stream)
+        Return New MemoryStream(arr)
     End Function
 
     ''' <summary>
@@ -172,7 +169,7 @@ Public Class InOut
         If streamLength < 0 Then
             Return Nothing
         Else
-            Dim rc As New BinaryReader(DirectCast(inStream, Stream))
+            Dim rc As New BinaryReader(inStream)
             Dim c As Integer = 0
             ' A VB array bound is the last index, so streamLength - 1 yields streamLength
             ' elements.

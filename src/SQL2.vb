@@ -43,8 +43,6 @@ Public Class SQL2
     End Class
 
     Public Shared Function BuildConnectionString_MYSQL(host As String, port As Integer, database As String, user As String, pwd As String, connectTimeout As Integer, pooling As Boolean, unicode As Boolean) As String
-        Dim arrList As New ArrayList
-        Dim arrListCompile As New ArrayList
 
         'PER AVERE TUTTI I PARAMETRI SENZA SPAZI COME DA CONNECTION-STRING NATIVA
         Dim elements As New List(Of ConnectionString_MYSQL_Element)
@@ -122,7 +120,6 @@ Public Class SQL2
         End Try
 
         Dim xNodePath As String = String.Format("/{0}/db_connections", rootNodeName)
-        Dim xNodePathChild As String = String.Format("{0}/db_connection", xNodePath)
         XML.MakeXPath(xmlDoc, xmlDoc, xNodePath, "")
         Dim xNode As XmlNode = xmlDoc.SelectSingleNode(xNodePath)
         xNode.RemoveAll()
@@ -1640,7 +1637,6 @@ Public Class SQL2
             End Function
 
             Private Shared Function SetField(tf As TableField) As String
-                Dim createPK As String = ""
                 Dim flds As New StringBuilder
                 flds.AppendFormat(" `{0}`", tf.fieldName)
                 flds.AppendFormat(" {0}", GetFieldType(tf.fieldType))

@@ -211,7 +211,7 @@ Public Class WebSetup
             Try
 
                 Dim objVdir As DirectoryEntry = New DirectoryEntry(metabasePath)
-                Dim schemaClassName As String = objVdir.SchemaClassName.ToString()
+                Dim schemaClassName As String = objVdir.SchemaClassName
 
                 ' Matches IIsWebVirtualDir; other schema classes are only logged.
                 If schemaClassName.EndsWith("VirtualDir") Then
@@ -252,7 +252,6 @@ Public Class WebSetup
             ' Requires the InetStp key; if IIS is absent, reg is Nothing and the exception leaves
             ' this method before any folder is changed.
             Dim iismajorver As String = reg.GetValue("MajorVersion")
-            Dim iisminorver As String = reg.GetValue("MinorVersion")
 
             ' Example: MajorVersion 7 or 10 grants to IIS_IUSRS, 6 grants to ASPNET.
             Dim WindowsAccountUserName As String = IIf(CDbl(iismajorver) > 6, "IIS_IUSRS", "ASPNET")

@@ -9,7 +9,6 @@ Public Class jQueryUI
   Public Shared Sub RegisterDialogConfirm(ByVal CTRL As Web.UI.Control, ByVal DialogHTML As String, ByVal ConfirmText As String, ByVal CancelText As String, ByVal DoPostbak As Boolean, ByVal FunctionWhilePostbacking As String, ByVal HyperLink As String, ByVal minimizeCode As Boolean)
     Dim script As New StringBuilder
     Dim nl As String = NewLine
-    Dim SearchString As String = "##DialogHTML##"
 
     script.Append(nl & "$(function(){")
     script.AppendFormat(nl & "$('#{0}').click(function(e) {{", CTRL.ClientID)
@@ -286,7 +285,6 @@ Public Class jQueryUI
 
     Public Shared Sub ShowInfoBox(ByVal html As String, ByVal type As InfoBoxType, ByVal url As String, ByVal timeout As Double, ByVal registerWithScriptManager As Boolean)
       Dim script As New StringBuilder
-      Dim nl As String = NewLine
       Dim args As String() = New String() {Web.HttpUtility.JavaScriptStringEncode(html), CStr(CInt(type)), url, CStr(timeout * 1000)}
       script.AppendLine()
       script.AppendFormat("$(function(){{showInfobox('{0}', {1}, '{2}', {3})}});", args)
