@@ -38,7 +38,7 @@ Public Class Imaging
         Dim fileType As Structures.UploadFile.FileTypes = GetFileType(extension)
         ' Only enum values from 1 through 20 count as images. Any other value, including
         ' NotSet, gives False.
-        Return ((fileType > 0) And (fileType < 21))
+        Return ((fileType > Structures.UploadFile.FileTypes.NotSet) And (fileType < Structures.UploadFile.FileTypes.pdf))
     End Function
 
     Public Shared Function ResizeImage(stream As IO.Stream, width As Integer, height As Integer) As Bitmap

@@ -19,7 +19,7 @@ Public Class PageRights
         ' Bitwise Or of two integers is zero only when both are zero, so any nonzero value in
         ' either argument counts as holding a right.
         If (hasShowRight Or hasEditRight) = 0 Then
-            If agent.AgentType < 2 Then
+            If agent.AgentType < Enums.AgentType.Agent Then
                 Exit Sub
             End If
 
@@ -56,11 +56,11 @@ Public Class PageRights
     Public Shared Function HasRight(agent As Structures.Agent, right As Integer) As Boolean
         ' AgentType below 2 grants every right. RightsList is read in every case, so it must
         ' exist.
-        Return agent.AgentType < 2 Or agent.RightsList.Contains(right)
+        Return agent.AgentType < Enums.AgentType.Agent Or agent.RightsList.Contains(right)
     End Function
 
     Public Shared Function HasRight(agent As Structures.Agent, rightShow As Integer, rightEdit As Integer) As Boolean
-        Return agent.AgentType < 2 Or agent.RightsList.Contains(rightShow) Or agent.RightsList.Contains(rightEdit)
+        Return agent.AgentType < Enums.AgentType.Agent Or agent.RightsList.Contains(rightShow) Or agent.RightsList.Contains(rightEdit)
     End Function
 
     Public Shared Function HasRight(agentIsSuperAdmin As Boolean, agentRights As ArrayList, right As Integer) As Boolean

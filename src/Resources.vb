@@ -79,7 +79,7 @@ Public Class Resources
     Public Shared Function GetResourceManager(language As Integer) As ResourceManager
 
         If language = 0 Then
-            language = 1033
+            language = LanguageCodes.English
         End If
 
         Dim _resxName As String = String.Format("Resources.res_{0}", language)

@@ -45,7 +45,7 @@ Public Class jQuery
             js.Append("$.ajax({")
             js.Append(" cache: false,")
             ' NotSet leaves type out, so jQuery falls back to its default of GET.
-            If RequestMethod > 0 Then js.AppendFormat(" type: '{0}',", System.Enum.GetName(GetType(GetPost), RequestMethod)).ToString().ToLower()
+            If RequestMethod > GetPost.NotSet Then js.AppendFormat(" type: '{0}',", System.Enum.GetName(GetType(GetPost), RequestMethod)).ToString().ToLower()
             js.Append(" dataType: 'json',")
             js.Append(" contentType: 'application/json; charset=utf-8',")
             js.AppendFormat(" data: {{{0}}},", DataToSend)
