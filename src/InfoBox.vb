@@ -116,9 +116,9 @@ Public Class InfoBox
 
         sbJs.Append(crlf & "}")
 
-        ' 3.3.1. stili
+        ' stili
         Styles.RegisterStyleBlock(sbCss, "css_obnorel_framework_infobox")
-        ' 3.3.2. javascript
+        ' javascript
         Scripts.RegisterBlockHeader(sbJs.ToString(), "js_obnorel_framework_infobox")
 
     End Sub
@@ -136,18 +136,18 @@ Public Class InfoBox
 
         Dim sbJs As New Text.StringBuilder
 
-        ' 3.3.4. sanitize html content: quotes and apostrophes, then backslashes and line breaks for the script literal
+        ' sanitize html content: quotes and apostrophes, then backslashes and line breaks for the script literal
         html = Replace(html, """", "&quot;")
         html = Replace(html, "'", "&#39;")
         html = HttpUtility.JavaScriptStringEncode(html)
 
-        ' 3.3.5. output
+        ' output
         sbJs.Append("$(function(){")
         ' The timeout is given in seconds and sent in milliseconds, so 2.5 becomes 2500.
         sbJs.AppendFormat("showInfobox2('form', '{0}', {1}, {2});", html, CInt(type), timeout * 1000)
         sbJs.Append("});")
 
-        ' 3.3.6. renew
+        ' renew
         Dim sUniqueString As String = String.Format("js_showinfobox_{0}", Common.NewGUID(8))
         ' The current handler must be a Page. From any other handler the cast throws.
         Dim currentPage = CType(HttpContext.Current.Handler, Page)
@@ -174,17 +174,17 @@ Public Class InfoBox
         ' name needs its leading dot.
         Dim sbJs As New Text.StringBuilder
 
-        ' 3.3.4. sanitize html content: quotes and apostrophes, then backslashes and line breaks for the script literal
+        ' sanitize html content: quotes and apostrophes, then backslashes and line breaks for the script literal
         html = Replace(html, """", "&quot;")
         html = Replace(html, "'", "&#39;")
         html = HttpUtility.JavaScriptStringEncode(html)
 
-        ' 3.3.5. output
+        ' output
         sbJs.Append("$(function(){")
         sbJs.AppendFormat("showInfobox2('{0}', '{1}', {2}, {3});", containerClassName, html, CInt(type), timeout * 1000)
         sbJs.Append("});")
 
-        ' 3.3.6. renew
+        ' renew
         Dim sUniqueString As String = String.Format("js_showinfobox2_{0}", Common.NewGUID(8))
         Dim currentPage = CType(HttpContext.Current.Handler, Page)
 
