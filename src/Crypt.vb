@@ -605,10 +605,10 @@ Public Class Crypt
          table = New UInteger(0 To 255) {}
          Dim temp As UInteger = 0UI
          For i As UInteger = 0UI To CUInt(table.Length - 1)
-            temp = CUInt(i)
+            temp = i
             For j As Integer = 8 To 1 Step -1
                If (temp And 1UI) = 1UI Then
-                  temp = CUInt((temp >> 1) Xor crc32Polynomial)
+                  temp = (temp >> 1) Xor crc32Polynomial
                Else
                   temp >>= 1
                End If
@@ -624,7 +624,7 @@ Public Class Crypt
          Dim crc As UInteger = &HFFFFFFFFUI
          For i As Integer = 0 To bytes.Length - 1
             Dim index As Byte = CByte(((crc) And &HFFUI) Xor bytes(i))
-            crc = ((crc >> 8) Xor table(CInt(index)))
+            crc = ((crc >> 8) Xor table(index))
          Next
          Return Not crc
       End Function
