@@ -79,7 +79,6 @@ Public Class Common
         Return String.Join(delimiter, inList)
     End Function
     Public Shared Function JoinListOfInteger(ByVal inList As List(Of Integer), ByVal delimiter As String) As String
-        inList = inList.Cast(Of Integer)()
         Return String.Join(Of Integer)(delimiter, inList)
     End Function
     Public Shared Function ParseStringToListOfInt(ByVal inStr As String, ByVal delimiter As String) As List(Of Integer)
